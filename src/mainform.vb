@@ -263,7 +263,7 @@ Public Class mainform
 
                 Dim v_connection As OleDbConnection = v_comms.MakeMetaDataConnection
                 Dim currentRowStyle As CellStyle = Me.DataGrid1.Styles.Add("DateStyle")
-                currentRowStyle.Format = "dd-MM-yyyy HH:MM"
+                currentRowStyle.Format = "dd-MM-yyyy HH:mm"
                 For i As Integer = 1 To Me.DataGrid1.Rows.Count - 1
 
                     If System.Configuration.ConfigurationManager.AppSettings("Capture.Version") = "1.3" Then

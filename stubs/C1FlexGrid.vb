@@ -167,7 +167,6 @@ Namespace Global.C1.Win.C1FlexGrid
             If m_grid.View.Columns.Count = 0 Then m_grid.View.Rows.Clear()
             m_grid.View.Columns.Add(view)
             m_columns.Add(New Column(m_grid, view))
-            Arrange()
         End Sub
 
         Friend Sub Clear()
@@ -190,17 +189,25 @@ Namespace Global.C1.Win.C1FlexGrid
             End Set
         End Property
 
-        ''' <summary>Moves column from to place to; the columns between shift by one.</summary>
+        ''' <summary>Moves column from to place to; the columns between shift by one. The view's
+        ''' columns are laid out again in the new order with their rows' values, as Mono's grid
+        ''' misplaces a column given a DisplayIndex.</summary>
         Public Sub Move(ByVal from As Integer, ByVal [to] As Integer)
+            Dim values As New List(Of Object())
+            For Each row As DataGridViewRow In m_grid.View.Rows
+                values.Add(m_columns.ConvertAll(Function(c) row.Cells(c.View.Index).Value).ToArray())
+            Next
             Dim column As Column = m_columns(from)
             m_columns.RemoveAt(from)
             m_columns.Insert([to], column)
-            Arrange()
-        End Sub
-
-        Private Sub Arrange()
-            For i As Integer = 0 To m_columns.Count - 1
-                m_columns(i).View.DisplayIndex = i
+            m_grid.View.Rows.Clear()
+            m_grid.View.Columns.Clear()
+            m_columns.ForEach(Sub(c) m_grid.View.Columns.Add(c.View))
+            For Each v As Object() In values
+                Dim moved As New List(Of Object)(v)
+                moved.RemoveAt(from)
+                moved.Insert([to], v(from))
+                m_grid.View.Rows.Add(moved.ToArray())
             Next
         End Sub
     End Class

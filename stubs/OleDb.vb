@@ -2,7 +2,7 @@
 ' These types are compiled into GUI, so they serve its code in place of the framework's. They
 ' hand on to SQLite through Mono.Data.Sqlite: Data Source names the file (an SQLite file named
 ' .mdb), the rest of the connection string is accepted. The given Jet SQL is turned into SQLite's
-' dialect: #...# dates, True/False as -1/0, + joining text, "..." strings, ? bound by position.
+' dialect: #...# dates, True/False as -1/0, + joining text, "..." strings, Left(), ? by position.
 Imports System.IO
 Imports System.Text
 Imports Mono.Data.Sqlite
@@ -62,10 +62,10 @@ Namespace Global.System.Data.OleDb
             If Not File.Exists(path) Then
                 Throw New OleDbException("Could not find file '" & path & "'.")
             End If
-            Dim connection As New SqliteConnection("Data Source=" & path & ";FailIfMissing=True")
+            Dim connection As New SqliteConnection("Data Source=" & path & ";FailIfMissing=True;Journal Mode=Wal;Default Timeout=30")
             Try
                 connection.Open()
-                Using command As New SqliteCommand("PRAGMA busy_timeout=10000; PRAGMA journal_mode=WAL; SELECT count(*) FROM sqlite_master;", connection)
+                Using command As New SqliteCommand("SELECT count(*) FROM sqlite_master", connection)
                     command.ExecuteNonQuery()
                 End Using
             Catch ex As SqliteException
@@ -205,6 +205,8 @@ Namespace Global.System.Data.OleDb
                                 word = "-1"
                             ElseIf word.Equals("false", StringComparison.OrdinalIgnoreCase) Then
                                 word = "0"
+                            ElseIf word.Equals("left", StringComparison.OrdinalIgnoreCase) AndAlso jet.Substring(finish).TrimStart().StartsWith("(") Then
+                                word = "JetLeft"
                             End If
                             sql.Append(word)
                             index = finish - 1
@@ -359,7 +361,7 @@ Namespace Global.System.Data.OleDb
         End Function
     End Class
 
-    <SqliteFunction(Name:="Left", Arguments:=2, FuncType:=FunctionType.Scalar)>
+    <SqliteFunction(Name:="JetLeft", Arguments:=2, FuncType:=FunctionType.Scalar)>
     Friend Class JetLeft
         Inherits SqliteFunction
 
