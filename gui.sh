@@ -21,16 +21,19 @@ display() {
 }
 smtp() {
     python3 -c 'import socket; socket.create_connection(("127.0.0.1", 25)).close()' 2>/dev/null ||
-        { python3 -m smtpd -n -c DebuggingServer 127.0.0.1:25 >>$CAPTURE/mail.log 2>&1 & sleep 1; }
+        { python3 -u -m smtpd -n -c DebuggingServer 127.0.0.1:25 >>$CAPTURE/mail.log 2>&1 & sleep 1; }
 }
 case "${1:-}" in
     build) build ;;
     test)
         build
         dotnet build tests/GUI.Tests.vbproj -nologo -v q
+        # the runner beside the tests, so that the program's start folder holds its schema
+        cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/* tests/bin/Debug/net48/
+        mkdir -p $CAPTURE
+        smtp
         display
-        mono "$(find ~/.nuget/packages/xunit.runner.console/2.9.3 -name xunit.console.exe -path '*net48*')" \
-            tests/bin/Debug/net48/GUI.Tests.dll -parallel none
+        mono tests/bin/Debug/net48/xunit.console.exe tests/bin/Debug/net48/GUI.Tests.dll -parallel none
         ;;
     start)
         build

@@ -120,6 +120,12 @@ Public Class RSObject
                 Return False
             End If
 
+            Dim objNode As XmlNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strInfoMessage, DateTime.Now.ToLongDateString(), DateTime.Now.ToLongTimeString(), m_strNODE_INFO)
+            If objNode Is Nothing Then
+                Return False
+            End If
+            m_objErrorLog.DocumentElement.AppendChild(objNode)
+            Return Save()
         Catch ex As Exception
             Return False
         End Try
@@ -133,6 +139,12 @@ Public Class RSObject
                 Return False
             End If
 
+            Dim objNode As XmlNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strWarningMessage, DateTime.Now.ToLongDateString(), DateTime.Now.ToLongTimeString(), m_strNODE_WARNING)
+            If objNode Is Nothing Then
+                Return False
+            End If
+            m_objErrorLog.DocumentElement.AppendChild(objNode)
+            Return Save()
         Catch ex As Exception
             Return False
         End Try
@@ -219,7 +231,8 @@ Public Class RSObject
     ByVal v_objParentNode As XmlNode, _
     ByVal v_strMessage As String, _
     ByVal v_strDate As String, _
-    ByVal v_strTime As String) As XmlNode
+    ByVal v_strTime As String, _
+    Optional ByVal v_strNodeName As String = m_strNODE_ERROR) As XmlNode
 
         Dim objErrorLog As XmlElement
         Dim objNodeError As XmlNode
@@ -229,7 +242,7 @@ Public Class RSObject
         Try
 
             'errors node
-            objNodeError = GetSetNode(v_objParentNode.OwnerDocument, m_strNODE_ERROR, "", False)
+            objNodeError = GetSetNode(v_objParentNode.OwnerDocument, v_strNodeName, "", False)
 
             If objNodeError Is Nothing Then
                 Return Nothing

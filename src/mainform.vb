@@ -533,8 +533,8 @@ Public Class mainform
         'SAPDoc stores the filename of the SAP Application Document - this is the xml file format which stores
         'all of the Application information and tells SAP where to find it.
         Dim v_SAPDoc As String
-        'v_FileCreationSuccessful is a boolean variable to store whether it is possible to create the xml output.
-        Dim v_FileCreationSuccessful As Boolean
+        'v_FileCreationSuccessful stores the result of creating the page's CAB file, 1 when it was created.
+        Dim v_FileCreationSuccessful As SMTPEMail.ClassResult
         Dim v_location As String
         Dim v_tempfilename As String
         Dim FilePath As String
@@ -568,6 +568,8 @@ Public Class mainform
 
 
             v_filetoaddtoSAP = SAPApplication.CheckDocumentName(v_FullPathCabFile)
+            Dim v_objEmail As New SMTPEMail(v_EmailErrorLoc, "Capture", v_CABARCDirectory)
+            v_FileCreationSuccessful = v_objEmail.CreateCABFile(v_objEmail.GetCABFileFullPath(v_FullFilePath), v_FullFilePath)
 
             If Not v_FileCreationSuccessful = 1 Then
                 MsgBox("Error creating CAB file" & v_struid & v_FullFilePath)

@@ -1,0 +1,92 @@
+Imports System.IO
+
+Public Class ListTests
+    <Fact>
+    Public Sub Lists_unprocessed_applications_with_form_and_applicant()
+        Dim ws As New Workspace
+        ws.Householder("501", "Smith")
+        ws.Page("502", "502p1.tif", "is_PlanningApplication", -1, "App_title", "Mrs", "APP_SURNAME", "Jones")
+        ws.Page("503", "503p1.tif", "is_HouseholderApplication", -1, "Processed", -1)
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            Assert.True(form.DataGrid1.Visible)
+            Assert.Equal(3, form.DataGrid1.Rows.Count)
+            Assert.Equal({"501", "502"}, {form.DataGrid1(1, 2), form.DataGrid1(2, 2)})
+            Assert.Equal(True, form.DataGrid1(1, 1))
+            Assert.Equal("Householder Application", form.DataGrid1(1, 3))
+            Assert.Equal("Planning Application", form.DataGrid1(2, 3))
+            Assert.Equal("Mr Smith", form.DataGrid1(1, 4))
+            Assert.Equal("1 High St Town AB1 2CD", form.DataGrid1(1, 5))
+            Assert.Equal(2L, form.DataGrid1(1, 8))
+        End Using
+        Assert.Equal("10011", ws.Scalar("SELECT templateid FROM archive WHERE imagereference = '501p1.tif'"))
+        Assert.Equal("Unknown", ws.Scalar("SELECT templateid FROM archive WHERE imagereference = '501d1.tif'"))
+    End Sub
+
+    <Fact>
+    Public Sub An_archive_without_the_checked_columns_is_reported()
+        Dim ws As New Workspace
+        File.Delete(ws.Archive)
+        Workspace.Execute(ws.Archive, "CREATE TABLE archive (RecordId INTEGER, SerialNumber TEXT, templateid TEXT, Processed INTEGER)")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            Assert.False(form.DataGrid1.Visible)
+        End Using
+        Assert.Contains("Database is not in correct format", ws.ErrorLog)
+    End Sub
+
+    <Fact>
+    Public Sub A_file_that_is_no_database_lists_nothing()
+        Dim ws As New Workspace
+        Dim text As String = Path.Combine(ws.Root, "x.mdb")
+        File.WriteAllText(text, "not a database")
+        Workspace.Configure("Capture.DefaultDatabaseLocation", text)
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            Assert.False(form.DataGrid1.Visible)
+        End Using
+        Assert.Contains("Error connecting to database", ws.ErrorLog)
+    End Sub
+
+    <Fact>
+    Public Sub Remove_all_and_add_all_untick_and_tick_every_row()
+        Dim ws As New Workspace
+        ws.Householder("511", "Smith")
+        ws.Householder("512", "Brown")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            form.btnRemove.PerformClick()
+            Assert.Equal({False, False}, {form.DataGrid1(1, 1), form.DataGrid1(2, 1)})
+            Assert.True(form.btnAdd.Visible)
+            Assert.False(form.btnRemove.Visible)
+            form.btnAdd.PerformClick()
+            Assert.Equal({True, True}, {form.DataGrid1(1, 1), form.DataGrid1(2, 1)})
+            Assert.True(form.btnRemove.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Capture_processed_lists_processed_applications_with_their_status()
+        Dim ws As New Workspace
+        ws.Page("521", "521p1.tif", "is_HouseholderApplication", -1, "App_title", "Mr", "APP_SURNAME", "Smith",
+                "Processed", -1, "SAS_Status", 1, "SAS_ToProcess", "2026-12-01 10:30:00")
+        ws.Page("522", "522p1.tif", "is_PlanningApplication", -1, "Processed", -1)
+        ws.Page("523", "523p1.tif", "is_PlanningApplication", -1)
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton5.PerformClick()
+            Assert.True(form.DataGrid2.Visible)
+            Assert.False(form.RibbonButton4.Enabled)
+            Assert.False(form.btnAdd.Visible OrElse form.btnRemove.Visible)
+            Assert.Equal(3, form.DataGrid2.Rows.Count)
+            Assert.Equal({"Submitted to the planning portal", "521", "Householder Application", "Mr Smith"},
+                         {form.DataGrid2(1, 1), form.DataGrid2(1, 2), form.DataGrid2(1, 3), form.DataGrid2(1, 4)})
+            Assert.Equal("Unable to determine", form.DataGrid2(2, 1))
+            Assert.False(form.DataGrid2.Cols(9).Visible)
+            Assert.Equal(New Date(2026, 12, 1, 10, 30, 0), form.DataGrid2(1, 10))
+            form.RibbonButton3.PerformClick()
+            Assert.True(form.RibbonButton4.Enabled)
+            Assert.Equal("523", form.DataGrid1(1, 2))
+        End Using
+        Assert.Contains("Processed)=-1", File.ReadAllText(Path.Combine(ws.Folder("errors"), "SQLText.txt")))
+    End Sub
+End Class

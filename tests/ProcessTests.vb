@@ -1,0 +1,91 @@
+Imports System.IO
+Imports System.Xml
+
+Public Class ProcessTests
+    Private Shared Function Serial() As String
+        Return CStr(New Random().Next(100000, 999999))
+    End Function
+
+    <Fact>
+    Public Sub Processes_a_ticked_application_end_to_end()
+        Dim ws As New Workspace
+        Dim number As String = Serial()
+        ws.Householder(number, "Smith")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            form.RibbonButton4.PerformClick()
+            Assert.Equal(1, form.DataGrid1.Rows.Count)
+        End Using
+        Dim output As String = Path.Combine(ws.Folder("storage"), "GeneratedOutput", number)
+        Dim proposal As New XmlDocument
+        proposal.Load(Path.Combine(output, "FullplanningProposal.XML"))
+        Assert.Equal("Smith", proposal.SelectSingleNode("/Proposal/Contacts/Applicant/PersonSurname").InnerText)
+        Assert.Equal(number, proposal.SelectSingleNode("/Proposal/RefNum").InnerText)
+        Assert.Equal("DC-00" & number, proposal.SelectSingleNode("/Proposal/FormattedRefNum").InnerText)
+        Dim wrapper As New XmlDocument
+        wrapper.Load(Path.Combine(output, "Planning.XML"))
+        Assert.Equal("FullplanningProposal.XML", wrapper.SelectSingleNode("//Householder/FileAttachment/FileName").InnerText)
+        Dim drawing As XmlNode = wrapper.SelectSingleNode("/*/FileAttachments/FileAttachment")
+        Assert.Equal({number & "d1.tif", "Site plan", "D-12", "b", "2"}, {"FileName", "Description", "DrawingNumber", "RevisionNumber", "SheetNumber"}.Select(Function(n) drawing(n).InnerText))
+        Assert.True(File.Exists(Path.Combine(output, "FullplanningProposal.CAB")))
+        Assert.True(File.Exists(Path.Combine(ws.Folder("images"), number & "p1.CAB")))
+        Assert.Equal(0L, ws.Scalar("SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND (Processed <> -1 OR SAS_Status <> 1)", number))
+        Dim mail As String = File.ReadAllText(Workspace.MailLog)
+        Dim message As String = mail.Substring(mail.IndexOf("Subject: {123-999-" & number & "}"))
+        Assert.Contains("filename=""" & number & "d1.CAB""", message)
+        Assert.Contains("filename=""Planning.XML""", message)
+    End Sub
+
+    <Fact>
+    Public Sub An_unticked_application_is_left_alone()
+        Dim ws As New Workspace
+        Dim first As String = Serial()
+        Dim second As String = CStr(CInt(first) + 1)
+        ws.Householder(first, "Smith")
+        ws.Householder(second, "Brown")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            form.DataGrid1.SetCellCheck(2, 1, C1.Win.C1FlexGrid.CheckEnum.Unchecked)
+            form.RibbonButton4.PerformClick()
+            Assert.Equal(2, form.DataGrid1.Rows.Count)
+            Assert.Equal(second, form.DataGrid1(1, 2))
+            Assert.Contains(Enumerable.Range(1, form.flxstatus.Rows.Count - 1), Function(r) CStr(form.flxstatus(r, 2)) = "successfully processed 2 records. 1 ignored.")
+        End Using
+        Assert.Equal(0L, ws.Scalar("SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND Processed = -1", second))
+        Assert.False(Directory.Exists(Path.Combine(ws.Folder("storage"), "GeneratedOutput", second)))
+    End Sub
+
+    <Fact>
+    Public Sub Version_1_2_writes_a_full_plans_submission_with_a_document_per_page()
+        Dim ws As New Workspace("1.2")
+        ws.Page("601", "601p1.tif", "is_fullplans", -1, "APP_SURNAME", "Smith", "age_add1", "1 Agent Row",
+                "loc_add1", "9 Site Rd", "proposeduse", "Dwelling", "drawingnumber", "A1", "revisionnumber", "c", "sheetnumber", "1", "description", "Form")
+        ws.Page("601", "601p2.tif", "drawingnumber", "A2", "revisionnumber", "d", "sheetnumber", "2", "description", "Plans")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            Assert.Equal("Full Plans Submission", form.DataGrid1(1, 3))
+            form.RibbonButton4.PerformClick()
+        End Using
+        Dim submission As New XmlDocument
+        submission.Load(Path.Combine(ws.Folder("storage"), "generatedoutput", "601", "{123-999-601}.xml"))
+        Assert.Equal("Smith", submission.SelectSingleNode("//Details/APP_SURNAME").InnerText)
+        Assert.Equal("1 Agent Row", submission.SelectSingleNode("//Details/age_add1").InnerText)
+        Assert.Equal("Dwelling", submission.SelectSingleNode("//Details/use").InnerText)
+        Dim documents As XmlNodeList = submission.SelectNodes("//Document")
+        Assert.Equal({"601p1.tif|A1|c|1|Form", "601p2.tif|A2|d|2|Plans"},
+                     documents.Cast(Of XmlNode).Select(Function(d) String.Join("|", {"FileName", "DrawingNumber", "RevisionNumber", "SheetNumber", "Description"}.Select(Function(n) d(n).InnerText))))
+        Assert.True(File.Exists(Path.Combine(ws.Folder("images"), "601p2.CAB")))
+        Assert.Equal(0L, ws.Scalar("SELECT count(*) FROM archive WHERE Processed <> -1"))
+    End Sub
+
+    <Fact>
+    Public Sub Version_1_2_reports_a_page_of_no_supported_type()
+        Dim ws As New Workspace("1.2")
+        ws.Page("611", "611p1.tif", "templateid", "20001")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            Workspace.Dialogs(Sub() form.RibbonButton4.PerformClick())
+        End Using
+        Assert.Contains("Application type not currently supported", ws.ErrorLog)
+    End Sub
+End Class
