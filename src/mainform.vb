@@ -819,25 +819,25 @@ Public Class mainform
         toolTip.SetToolTip(BtnChooseDB, "Click this button to choose which database you want to process applications from")
     End Sub
 
-    Private Sub BtnSubmittedApps_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub BtnSubmittedApps_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RibbonButton5.MouseHover
         toolTip.SetToolTip(RibbonButton5, "Click here to see details of the applications that have already been processed")
     End Sub
 
-    Private Sub btnExit_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnExit_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RibbonButton2.MouseHover
 
         toolTip.SetToolTip(RibbonButton2, "Click here to leave the Application")
     End Sub
 
-    Private Sub BtnLaunchCapturePro_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub BtnLaunchCapturePro_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RibbonButton1.MouseHover
 
         toolTip.SetToolTip(RibbonButton1, "launches the Capture Pro utility to manage the indexing of scanned documents")
     End Sub
 
-    Private Sub BtnDisplay_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub BtnDisplay_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RibbonButton3.MouseHover
         toolTip.SetToolTip(RibbonButton3, "Displays the applications which are ready for processing in the " & Me.txtDBlocation.Text & " database")
     End Sub
 
-    Private Sub BtnProcess_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub BtnProcess_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RibbonButton4.MouseHover
         toolTip.SetToolTip(RibbonButton4, "Processes the selected application listed below")
     End Sub
 
