@@ -88,6 +88,21 @@ Public Class RSObject
     End Sub
 
     Public Function WriteError(ByVal v_strErrorMessage As String) As Boolean
+        Return WriteEntry(m_strNODE_ERROR, v_strErrorMessage)
+    End Function
+
+    Public Function WriteInfo(ByVal v_strInfoMessage As String) As Boolean
+        Return WriteEntry(m_strNODE_INFO, v_strInfoMessage)
+    End Function
+
+    Public Function WriteWarning(ByVal v_strWarningMessage As String) As Boolean
+        Return WriteEntry(m_strNODE_WARNING, v_strWarningMessage)
+    End Function
+
+    ''' <summary>
+    ''' Appends an Error, Info or Warning entry and saves the log.
+    ''' </summary>
+    Private Function WriteEntry(ByVal v_strNodeName As String, ByVal v_strMessage As String) As Boolean
         Dim objErrorNode As XmlNode
         Try
 
@@ -97,7 +112,7 @@ Public Class RSObject
 
             ' Date and time use the current culture's long formats and are two separate readings
             ' of the clock.
-            objErrorNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strErrorMessage, DateTime.Now.ToLongDateString(), DateTime.Now.ToLongTimeString())
+            objErrorNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strNodeName, v_strMessage, DateTime.Now.ToLongDateString(), DateTime.Now.ToLongTimeString())
 
             If objErrorNode Is Nothing Then
                 Return False
@@ -107,44 +122,6 @@ Public Class RSObject
             m_objErrorLog.DocumentElement.AppendChild(objErrorNode)
             Save()
             Return True
-        Catch ex As Exception
-            Return False
-        End Try
-
-    End Function
-
-    Public Function WriteInfo(ByVal v_strInfoMessage As String) As Boolean
-        Try
-
-            If m_objErrorLog Is Nothing Then
-                Return False
-            End If
-
-            Dim objNode As XmlNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strInfoMessage, DateTime.Now.ToLongDateString(), DateTime.Now.ToLongTimeString(), m_strNODE_INFO)
-            If objNode Is Nothing Then
-                Return False
-            End If
-            m_objErrorLog.DocumentElement.AppendChild(objNode)
-            Return Save()
-        Catch ex As Exception
-            Return False
-        End Try
-
-    End Function
-
-    Public Function WriteWarning(ByVal v_strWarningMessage As String) As Boolean
-        Try
-
-            If m_objErrorLog Is Nothing Then
-                Return False
-            End If
-
-            Dim objNode As XmlNode = GetErrorNode(m_objErrorLog.DocumentElement, v_strWarningMessage, DateTime.Now.ToLongDateString(), DateTime.Now.ToLongTimeString(), m_strNODE_WARNING)
-            If objNode Is Nothing Then
-                Return False
-            End If
-            m_objErrorLog.DocumentElement.AppendChild(objNode)
-            Return Save()
         Catch ex As Exception
             Return False
         End Try
@@ -229,10 +206,10 @@ Public Class RSObject
 
     Private Function GetErrorNode( _
     ByVal v_objParentNode As XmlNode, _
+    ByVal v_strNodeName As String, _
     ByVal v_strMessage As String, _
     ByVal v_strDate As String, _
-    ByVal v_strTime As String, _
-    Optional ByVal v_strNodeName As String = m_strNODE_ERROR) As XmlNode
+    ByVal v_strTime As String) As XmlNode
 
         Dim objErrorLog As XmlElement
         Dim objNodeError As XmlNode

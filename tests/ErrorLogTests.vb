@@ -7,11 +7,10 @@ Public Class ErrorLogTests
         Dim ws As New Workspace(verbose:=True)
         File.Delete(ws.Archive)
         Workspace.Execute(ws.Archive, "CREATE TABLE archive (RecordId INTEGER)")
-        Dim shown As List(Of String)
         Using form As GUI.mainform = Workspace.Start()
-            shown = Workspace.Dialogs(Sub() form.RibbonButton3.PerformClick())
+            form.RibbonButton3.PerformClick()
         End Using
-        Assert.Contains("assessing Database structure|Database is not in correct format|Close", shown)
+        Assert.Contains("assessing Database structure|Database is not in correct format|Close", Workspace.Shown)
         Dim log As New XmlDocument
         log.LoadXml(ws.ErrorLog)
         Assert.Equal("Capture", log.DocumentElement.Name)

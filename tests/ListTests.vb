@@ -19,33 +19,26 @@ Public Class ListTests
             Assert.Equal("1 High St Town AB1 2CD", form.DataGrid1(1, 5))
             Assert.Equal(2L, form.DataGrid1(1, 8))
         End Using
-        Assert.Equal("10011", ws.Scalar("SELECT templateid FROM archive WHERE imagereference = '501p1.tif'"))
-        Assert.Equal("Unknown", ws.Scalar("SELECT templateid FROM archive WHERE imagereference = '501d1.tif'"))
+        Assert.Equal("10011", Workspace.Execute(ws.Archive, "SELECT templateid FROM archive WHERE imagereference = '501p1.tif'"))
+        Assert.Equal("Unknown", Workspace.Execute(ws.Archive, "SELECT templateid FROM archive WHERE imagereference = '501d1.tif'"))
     End Sub
 
     <Fact>
-    Public Sub An_archive_without_the_checked_columns_is_reported()
-        Dim ws As New Workspace
-        File.Delete(ws.Archive)
-        Workspace.Execute(ws.Archive, "CREATE TABLE archive (RecordId INTEGER, SerialNumber TEXT, templateid TEXT, Processed INTEGER)")
-        Using form As GUI.mainform = Workspace.Start()
-            form.RibbonButton3.PerformClick()
-            Assert.False(form.DataGrid1.Visible)
-        End Using
-        Assert.Contains("Database is not in correct format", ws.ErrorLog)
-    End Sub
-
-    <Fact>
-    Public Sub A_file_that_is_no_database_lists_nothing()
-        Dim ws As New Workspace
-        Dim text As String = Path.Combine(ws.Root, "x.mdb")
-        File.WriteAllText(text, "not a database")
-        Workspace.Configure("Capture.DefaultDatabaseLocation", text)
-        Using form As GUI.mainform = Workspace.Start()
-            form.RibbonButton3.PerformClick()
-            Assert.False(form.DataGrid1.Visible)
-        End Using
-        Assert.Contains("Error connecting to database", ws.ErrorLog)
+    Public Sub An_unusable_archive_is_reported_and_nothing_listed()
+        Dim cases As New Dictionary(Of String, Action(Of String)) From {
+            {"Database is not in correct format", Sub(file) Workspace.Execute(file, "CREATE TABLE archive (RecordId INTEGER, SerialNumber TEXT, templateid TEXT, Processed INTEGER)")},
+            {"Error connecting to database", Sub(file) IO.File.WriteAllText(file, "not a database")}}
+        For Each unusable As KeyValuePair(Of String, Action(Of String)) In cases
+            Dim ws As New Workspace
+            Dim archive As String = Path.Combine(ws.Root, "x.mdb")
+            unusable.Value.Invoke(archive)
+            Workspace.Configure("Capture.DefaultDatabaseLocation", archive)
+            Using form As GUI.mainform = Workspace.Start()
+                form.RibbonButton3.PerformClick()
+                Assert.False(form.DataGrid1.Visible)
+            End Using
+            Assert.Contains(unusable.Key, ws.ErrorLog)
+        Next
     End Sub
 
     <Fact>

@@ -29,11 +29,12 @@ Public Class ProcessTests
         Assert.Equal({number & "d1.tif", "Site plan", "D-12", "b", "2"}, {"FileName", "Description", "DrawingNumber", "RevisionNumber", "SheetNumber"}.Select(Function(n) drawing(n).InnerText))
         Assert.True(File.Exists(Path.Combine(output, "FullplanningProposal.CAB")))
         Assert.True(File.Exists(Path.Combine(ws.Folder("images"), number & "p1.CAB")))
-        Assert.Equal(0L, ws.Scalar("SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND (Processed <> -1 OR SAS_Status <> 1)", number))
+        Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND (Processed <> -1 OR SAS_Status <> 1)", number))
         Dim mail As String = File.ReadAllText(Workspace.MailLog)
         Dim message As String = mail.Substring(mail.IndexOf("Subject: {123-999-" & number & "}"))
         Assert.Contains("filename=""" & number & "d1.CAB""", message)
         Assert.Contains("filename=""Planning.XML""", message)
+        Assert.Equal("", ws.ErrorLog)
     End Sub
 
     <Fact>
@@ -51,7 +52,7 @@ Public Class ProcessTests
             Assert.Equal(second, form.DataGrid1(1, 2))
             Assert.Contains(Enumerable.Range(1, form.flxstatus.Rows.Count - 1), Function(r) CStr(form.flxstatus(r, 2)) = "successfully processed 2 records. 1 ignored.")
         End Using
-        Assert.Equal(0L, ws.Scalar("SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND Processed = -1", second))
+        Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND Processed = -1", second))
         Assert.False(Directory.Exists(Path.Combine(ws.Folder("storage"), "GeneratedOutput", second)))
     End Sub
 
@@ -75,7 +76,8 @@ Public Class ProcessTests
         Assert.Equal({"601p1.tif|A1|c|1|Form", "601p2.tif|A2|d|2|Plans"},
                      documents.Cast(Of XmlNode).Select(Function(d) String.Join("|", {"FileName", "DrawingNumber", "RevisionNumber", "SheetNumber", "Description"}.Select(Function(n) d(n).InnerText))))
         Assert.True(File.Exists(Path.Combine(ws.Folder("images"), "601p2.CAB")))
-        Assert.Equal(0L, ws.Scalar("SELECT count(*) FROM archive WHERE Processed <> -1"))
+        Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE Processed <> -1"))
+        Assert.Empty(Workspace.Shown)
     End Sub
 
     <Fact>
@@ -84,7 +86,7 @@ Public Class ProcessTests
         ws.Page("611", "611p1.tif", "templateid", "20001")
         Using form As GUI.mainform = Workspace.Start()
             form.RibbonButton3.PerformClick()
-            Workspace.Dialogs(Sub() form.RibbonButton4.PerformClick())
+            form.RibbonButton4.PerformClick()
         End Using
         Assert.Contains("Application type not currently supported", ws.ErrorLog)
     End Sub

@@ -40,7 +40,7 @@ Public Class StartTests
         File.Copy(ws.Archive, other)
         Using form As GUI.mainform = Workspace.Start()
             form.OpenFileDialog1.FileName = other
-            Workspace.Dialogs(Sub() form.BtnChooseDB.PerformClick())
+            form.BtnChooseDB.PerformClick()
             Assert.Equal("MS Access Databases|*.mdb", form.OpenFileDialog1.Filter)
             Assert.Equal(other, form.txtDBlocation.Text)
             Assert.Equal(Color.White, form.GroupBox3.BackColor)

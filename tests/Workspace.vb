@@ -60,20 +60,9 @@ Public Class Workspace
         system.SetValue(Nothing, Activator.CreateInstance(system.GetValue(Nothing).GetType(), True))
     End Sub
 
-    Public Shared Sub Execute(ByVal database As String, ByVal sql As String, ByVal ParamArray values() As Object)
+    ''' <summary>Runs one statement with values @p0, @p1...; returns its first value.</summary>
+    Public Shared Function Execute(ByVal database As String, ByVal sql As String, ByVal ParamArray values() As Object) As Object
         Using connection As New SqliteConnection("Data Source=" & database & ";Journal Mode=Wal")
-            connection.Open()
-            Using command As New SqliteCommand(sql, connection)
-                For i As Integer = 0 To values.Length - 1
-                    command.Parameters.AddWithValue("@p" & i, values(i))
-                Next
-                command.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
-    Public Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object
-        Using connection As New SqliteConnection("Data Source=" & Archive & ";Journal Mode=Wal")
             connection.Open()
             Using command As New SqliteCommand(sql, connection)
                 For i As Integer = 0 To values.Length - 1
@@ -105,29 +94,25 @@ Public Class Workspace
         Page(serial, serial & "d1.tif", "description", "Site plan", "drawingnumber", "D-12", "revisionnumber", "b", "sheetnumber", "2")
     End Sub
 
-    ''' <summary>The main window, shown, as the program starts it.</summary>
+    ''' <summary>The texts of the dialogs that opened since the last Start.</summary>
+    Public Shared ReadOnly Shown As New List(Of String)
+
+    ''' <summary>The main window, shown, as the program starts it. Each dialog that opens while
+    ''' it is open is closed at once and its texts kept in Shown.</summary>
     Public Shared Function Start() As GUI.mainform
+        Shown.Clear()
         Dim form As New GUI.mainform
+        Dim closer As New Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    For Each open As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList()
+                                        Shown.Add(String.Join("|", open.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                                        open.Close()
+                                    Next
+                                End Sub
+        AddHandler form.Disposed, Sub() closer.Dispose()
+        closer.Start()
         form.Show()
         Application.DoEvents()
         Return form
-    End Function
-
-    ''' <summary>Closes each dialog that opens while action runs, and returns their texts.</summary>
-    Public Shared Function Dialogs(ByVal action As Action) As List(Of String)
-        Dim texts As New List(Of String)
-        Using timer As New Timer With {.Interval = 200}
-            AddHandler timer.Tick, Sub()
-                                       For Each open As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                           If open.Modal Then
-                                               texts.Add(String.Join("|", open.Controls.Cast(Of Control).Select(Function(c) c.Text)))
-                                               open.Close()
-                                           End If
-                                       Next
-                                   End Sub
-            timer.Start()
-            action()
-        End Using
-        Return texts
     End Function
 End Class
