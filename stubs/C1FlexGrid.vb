@@ -302,13 +302,14 @@ Namespace Global.C1.Win.C1FlexGrid
             End Set
         End Property
 
-        ''' <summary>Column 0 is the fixed column, then the table's columns in its order, a
+        ''' <summary>Column 0, the fixed column, stays; then come the table's columns in its order, a
         ''' Boolean one as tick boxes, then its rows.</summary>
         Public Sub SetDataBinding(ByVal dataSource As DataSet, ByVal dataMember As String)
             Dim table As DataTable = dataSource.Tables(dataMember)
+            Dim fixedColumn As DataGridViewColumn = If(Cols.Count > 0, Cols(0).View, New DataGridViewTextBoxColumn())
             View.Rows.Clear()
             Cols.Clear()
-            Cols.Append(New DataGridViewTextBoxColumn())
+            Cols.Append(fixedColumn)
             For Each column As DataColumn In table.Columns
                 Dim view As DataGridViewColumn
                 If column.DataType Is GetType(Boolean) Then
