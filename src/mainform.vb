@@ -558,6 +558,7 @@ Public Class mainform
         dataReader = MyCommand1.ExecuteReader(CommandBehavior.CloseConnection)
         v_EmailErrorLoc = ConfigurationManager.AppSettings("Capture.EmailErrorLocation")
         v_CABARCDirectory = ConfigurationManager.AppSettings("Capture.CABARCDirectory")
+        Dim v_objEmail As New SMTPEMail(v_EmailErrorLoc, "Capture", v_CABARCDirectory)
 
         While dataReader.Read()
             'Build up the Cab file one document at a time, based on 
@@ -568,7 +569,6 @@ Public Class mainform
 
 
             v_filetoaddtoSAP = SAPApplication.CheckDocumentName(v_FullPathCabFile)
-            Dim v_objEmail As New SMTPEMail(v_EmailErrorLoc, "Capture", v_CABARCDirectory)
             v_FileCreationSuccessful = v_objEmail.CreateCABFile(v_objEmail.GetCABFileFullPath(v_FullFilePath), v_FullFilePath)
 
             If Not v_FileCreationSuccessful = 1 Then
