@@ -22,13 +22,14 @@ Public Class Common : Inherits SMTPEMail
         addDetailsdirect(m_objResolutionXMLDoc, formatRefNo(v_serialnumber), "FormattedRefNum", "Proposal")
     End Function
     ''' <summary>
-    ''' Returns True only when every field row was processed. Any exception is swallowed and the
+    ''' Returns True only when every field row was processed. Any exception is traced and the
     ''' Boolean default, False, is returned. The caller's reader must already be positioned on a
     ''' row, since its templateid and answer columns are read.
     ''' </summary>
     Public Function PopulateGenericItems(ByRef m_objResolutionXMLDoc As XmlDocument, ByRef r_objDataReader As OleDbDataReader) As Boolean
+        Dim objOleDbConnection As OleDbConnection
         Try
-            Dim objOleDbConnection As OleDbConnection = MakeMetaDataConnection()
+            objOleDbConnection = MakeMetaDataConnection()
             Dim strSQL As String = "SELECT Fields.*, AppFormPages.TemplateID  FROM AppFormPages INNER JOIN Fields ON AppFormPages.ID_AppFormPage = Fields.ID_AppFormPage WHERE (((AppFormPages.TemplateID)=?));"
             Dim objOleDbCommand As OleDbCommand = New OleDbCommand(strsql, objoledbconnection)
             objOleDbCommand.CommandType = CommandType.Text
@@ -58,13 +59,16 @@ Public Class Common : Inherits SMTPEMail
             objOleDbConnection.Close()
             Return True
         Catch ex As Exception
+            Tracer.Trace(ex.Message, True, "Populating generic items", False)
+        Finally
+            If Not objOleDbConnection Is Nothing Then objOleDbConnection.Close()
         End Try
     End Function
 
     ''' <summary>
     ''' An empty To or From address, or a message that cannot be created, returns
     ''' RESULT_ERROR_GENERAL before anything is sent. A failed attachment returns the attachment's
-    ''' own result.
+    ''' own result, and a failed send RESULT_ERROR_MESSAGE_SEND.
     ''' </summary>
     Public Function send(ByVal v_strTo As String, ByVal v_strFrom As String, ByVal v_strSubject As String, ByVal v_strEMailBody As String, ByVal v_strSMTPServer As String, ByVal v_objAttachments As ArrayList) As ClassResult
         Try
@@ -104,6 +108,7 @@ Public Class Common : Inherits SMTPEMail
                     Tracer.Trace("InnerException details" & ex.InnerException.ToString, True, "", False)
                     ex = ex.InnerException
                 End While
+                Return ClassResult.RESULT_ERROR_MESSAGE_SEND
             End Try
         Catch ex As Exception
             errorMessage = ex.ToString
@@ -285,13 +290,13 @@ Public Class Common : Inherits SMTPEMail
                                                             ByVal v_objXMLdocument As System.Xml.XmlDocument, _
                                                             ByRef r_XMLFilename As String, _
                                                             ByVal v_apptype As String) As Boolean
+        Dim l_Connection As OleDbConnection = New OleDbConnection
+        ' Create an OpenConnection for the UpdateTransaction
+        Dim l_UpdateConnection As OleDbConnection = New OleDbConnection
         Try
-            Dim l_Connection As OleDbConnection = New OleDbConnection
             l_Connection.ConnectionString = r_ConnString
             l_Connection.Open()
 
-            ' Create an OpenConnection for the UpdateTransaction
-            Dim l_UpdateConnection As OleDbConnection = New OleDbConnection
             l_UpdateConnection.ConnectionString = r_ConnString
             Dim lstrSql As String
 
@@ -350,10 +355,9 @@ Public Class Common : Inherits SMTPEMail
                     l_updatecommand.Dispose()
                     l_UpdateConnection.Close()
                     Dim obj As New Common
-                    ' The cabfilename passed here comes from the row as l_Datareader fetched it,
-                    ' before the update above. The batch number from mem01 is what fills the
-                    ' Description leaf.
-                    obj.addfileAttachmentLeavesPP(v_objXMLdocument, l_strCheckFileNameCorrectedNoPath, l_strBatchno, l_Datareader.Item("cabfilename").ToString, v_apptype)
+                    ' The cabfilename passed here is the CAB just made and stored by the update
+                    ' above. The batch number from mem01 is what fills the Description leaf.
+                    obj.addfileAttachmentLeavesPP(v_objXMLdocument, l_strCheckFileNameCorrectedNoPath, l_strBatchno, l_strCABFileName, v_apptype)
                 End If
             End While
             l_Datareader.Close()
@@ -369,6 +373,10 @@ Public Class Common : Inherits SMTPEMail
             MsgBox(ex.Message)
             MsgBox(ex.Source)
             PopulateFileAttachmentLeaves = False
+        Finally
+            ' Closing the connection also ends its reader on the early exits.
+            l_Connection.Close()
+            l_UpdateConnection.Close()
         End Try
     End Function
     ''' <summary>
@@ -558,6 +566,7 @@ Public Class Common : Inherits SMTPEMail
             While l_Wrapperdr.Read
                 addDetailsPlanning(XMLDoc, l_Wrapperdr.Item("ScanImageFieldName"), r_objDataReader, l_Wrapperdr.Item("XMLelementName"), l_Wrapperdr.Item("XMLParentage"))
             End While
+            l_Wrapperdr.Close()
         Catch ex As Exception
             Tracer.Trace(ex.Message, True, "Populating Wrapper Fields", False)
         End Try
@@ -614,9 +623,10 @@ Public Class Common : Inherits SMTPEMail
     ''' Nothing is returned.
     ''' </summary>
     Public Function GetApplicationFormInfo(ByRef r_templateID As String, ByRef r_fieldname As String) As String
+        Dim l_objOleDbConnection As OleDbConnection
         Try
             ' Obtain a connection to the metadatabase
-            Dim l_objOleDbConnection As OleDbConnection = MakeMetaDataConnection()
+            l_objOleDbConnection = MakeMetaDataConnection()
 
             ' Get the master templateid - first page field number off
             Dim l_strsql, l_strMasterTemplateID As String
@@ -636,6 +646,8 @@ Public Class Common : Inherits SMTPEMail
         Catch ex As Exception
             Tracer.Trace("Getting application form information. " & ex.Message, True, "", False)
             Exit Function
+        Finally
+            If Not l_objOleDbConnection Is Nothing Then l_objOleDbConnection.Close()
         End Try
     End Function
 
@@ -658,6 +670,8 @@ Public Class Common : Inherits SMTPEMail
             Else
                 GetmasterTemplateID = "10001"
             End If
+            l_objOleDbDataReader.Close()
+            l_objOleDbConnection.Close()
         Catch ex As Exception
             Tracer.Trace("Getting master Template ID. " & ex.Message, True, "", False)
             Exit Function
@@ -710,7 +724,10 @@ Public Class Common : Inherits SMTPEMail
                                         l_blncheckfieldvalue = False
                                     End If
                                     ' If field has been updated before, update it
-                                    If l_blncheckfieldvalue Then l_strsql = "update archive set " & l_strfieldname & " = '" & ldrArchivefetch.Item(l_lngCounter1) & "' where recordid = " & ldrArchive("recordid")
+                                    If l_blncheckfieldvalue Then
+                                        l_strsql = "update archive set " & l_strfieldname & " = ? where recordid = ?"
+                                        getArchiveDataSet(l_strsql, m_strconnection, ldrArchivefetch.Item(l_lngCounter1), ldrArchive("recordid")).Close()
+                                    End If
                                 End If
                             End If
                         Next
@@ -780,7 +797,8 @@ Public Class Common : Inherits SMTPEMail
     End Function
 
     ''' <summary>
-    ''' Each call opens a new archive connection that backs the returned reader.
+    ''' Each call opens a new archive connection that backs the returned reader. Closing the reader
+    ''' closes it.
     ''' </summary>
     Private Function getArchiveDataSet(ByRef r_strsql As String, ByRef r_connstring As String, ByVal ParamArray v_params() As Object) As OleDbDataReader
         Try
@@ -791,7 +809,7 @@ Public Class Common : Inherits SMTPEMail
             For l_intParam As Integer = 0 To v_params.Length - 1
                 l_objOleDbCommand.Parameters.AddWithValue("@p" & l_intParam, v_params(l_intParam))
             Next
-            Dim l_objOleDbDataReader As OleDbDataReader = l_objOleDbCommand.ExecuteReader()
+            Dim l_objOleDbDataReader As OleDbDataReader = l_objOleDbCommand.ExecuteReader(CommandBehavior.CloseConnection)
             getArchiveDataSet = l_objOleDbDataReader
         Catch ex As Exception
             Tracer.Trace("Carrying out SQL action against archive database." & ex.Message, True, "", False)
@@ -808,7 +826,8 @@ Public Class Common : Inherits SMTPEMail
 
             ' Obtain a datareader to the metadatabase using the above SQL statemnt
             l_strSQL = "SELECT Fields.ScanImageFieldName, AppFormPages.ID_AppForm, Fields.QuestionText, XMLdocFields.XMLElementName, XMLdocFields.XMLParentage  FROM (AppFormPages INNER JOIN Fields ON AppFormPages.ID_AppFormPage = Fields.ID_AppFormPage) INNER JOIN XMLdocFields ON Fields.ID_XMLDocField = XMLdocFields.ID_XMLDocField WHERE (((AppFormPages.ID_AppForm)=" & v_appformID & "));"
-            GetWrapperQuestions = getMetaDataSet(l_strSQL, l_objOleDbConnection)
+            ' Closing the returned reader closes this connection.
+            GetWrapperQuestions = New OleDbCommand(l_strSQL, l_objOleDbConnection).ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex As Exception
             Tracer.Trace("Getting Wrapper Questions. " & ex.Message, True, "", False)

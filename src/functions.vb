@@ -60,18 +60,19 @@ Public Class functions
     ''' rethrown, and nothing is returned to the caller.
     ''' </summary>
     Public Function UpdateSASField(ByVal v_struid As String, ByVal v_ConnectionString As String)
+        Dim objConnection As OleDbConnection
         Try
 
-            Dim objConnection As OleDbConnection
             objConnection = New OleDbConnection
             objConnection.ConnectionString = v_ConnectionString
             objConnection.Open()
-            ' The timestamp goes into the SQL as an Access #...# literal built from Now.ToString,
-            ' so its text follows the machine's regional date format.
-            Dim strSQL As String = "update archive set SAS_Status = 1, SAS_ToProcess = #" + Now.ToString + "# where [serialnumber] = ?"
+            ' The timestamp is a Date parameter, so no regional date text reaches the SQL. OleDb
+            ' binds ? by position: the time first, then the serial number.
+            Dim strSQL As String = "update archive set SAS_Status = 1, SAS_ToProcess = ? where [serialnumber] = ?"
             Dim objoledbCOmmand As New OleDbCommand(strSQL)
             objoledbCOmmand.Connection = objConnection
             objoledbCOmmand.CommandType = CommandType.Text
+            objoledbCOmmand.Parameters.Add("@sastoprocess", OleDbType.Date).Value = Now
             objoledbCOmmand.Parameters.AddWithValue("@serialnumber", v_struid.ToString)
             ' ExecuteNonQuery returns the number of rows changed, so 0 means no archive row has
             ' this serial number.
@@ -81,6 +82,8 @@ Public Class functions
 
         Catch ex As Exception
             Tracer.Trace("Error in Updating SAS." & ex.Message, True, "UpdateForSAS", False)
+        Finally
+            objConnection.Close()
         End Try
     End Function
     ''' <summary>
@@ -147,6 +150,7 @@ Public Class functions
             Return v_code
 
         Catch ex As Exception
+            If Not m_oleConn Is Nothing Then m_oleConn.Close()
             Return "Error retrieving"
 
         End Try
@@ -214,6 +218,7 @@ Public Class functions
             m_objdbconnection.dispose()
             Return locationinfo
         Catch
+            m_objdbconnection.close()
             Return ""
         End Try
     End Function
@@ -247,6 +252,7 @@ Public Class functions
             m_objdbconnection.close()
             Return applicantinfo
         Catch
+            m_objdbconnection.close()
             Return ""
         End Try
     End Function
@@ -324,6 +330,7 @@ Public Class functions
     ''' </summary>
     Private Function ApplicationSubmission(ByRef r_objdatareader As OleDbDataReader, ByRef r_connstring As String, ByRef r_strUID As String) As Boolean
         ' This function takes in the application type and serialnumber and selects the fields that need to be added to the XML
+        Dim strOLEConnection As OleDbConnection
 
         Try
             Dim v_applicationType As String
@@ -343,7 +350,6 @@ Public Class functions
             Dim objdatareader As OleDbDataReader
 
             ' Various Objects
-            Dim strOLEConnection As OleDbConnection
             Dim objCommand As OleDbCommand
             Dim strSQL As String
 
@@ -390,6 +396,9 @@ Public Class functions
 
                 End If
             End While
+            ' The reader's connection is m_objConnection, which GetAllArchiveRecords opened.
+            objdatareader.Close()
+            m_objConnection.Close()
             ' Add the non-template information here...find matching serialnumaber
             m_CaptureCommon.PopulateNonTemplateInformation(m_objResolutionXMLDoc, strSerialNumber)
 
@@ -426,21 +435,24 @@ Public Class functions
                 ' and so does the query that collects CAB files. This insert must stay before
                 ' both.
                 strBarCodeSQL = "Insert into archive ([serialnumber],templateid, imagereference, filename, cabfilename, Processed, Created, SaS_status, ProcessedWhen) " & _
-                "Values(?, ?, ?, ?, ?,-1,#" + DateTime.Now.ToString + "#,1,#" + DateTime.Now.ToString + "#)"
+                "Values(?, ?, ?, ?, ?,-1,?,1,?)"
 
 
                 Dim oCommand As OleDbCommand = New OleDbCommand(strBarCodeSQL, strOLEConnection)
                 oCommand.CommandType = CommandType.Text
-                ' Bound by position: the five parameters must follow the column order of the
-                ' VALUES list.
+                ' Bound by position: the seven parameters must follow the column order of the
+                ' VALUES list. Created and ProcessedWhen are Date parameters, free of regional text.
                 oCommand.Parameters.AddWithValue("@serialnumber", r_objdatareader.Item("serialnumber").ToString)
                 oCommand.Parameters.AddWithValue("@templateid", Convert.ToString(masterDocTemplateID))
                 oCommand.Parameters.AddWithValue("@imagereference", strCurrentLocation)
                 oCommand.Parameters.AddWithValue("@filename", strCurrentLocation)
                 oCommand.Parameters.AddWithValue("@cabfilename", strCABDocumentLocation)
+                oCommand.Parameters.Add("@created", OleDbType.Date).Value = DateTime.Now
+                oCommand.Parameters.Add("@processedwhen", OleDbType.Date).Value = DateTime.Now
                 Dim dataReader1 As OleDbDataReader
                 '' Update Archive table with record we are transferring to the gateway
                 dataReader1 = oCommand.ExecuteReader()
+                dataReader1.Close()
                 Dim cablocation As Long
                 ' Use the common CAB project
                 cablocation = mySMTP.CreateCABFile(strCABDocumentLocation, strCurrentLocation)
@@ -500,7 +512,7 @@ Public Class functions
 
 
                 ' Collects the CAB path of every archive row for this serial number, including the
-                ' row inserted above, followed by the proposal CAB and Planning.XML.
+                ' row inserted above with the proposal CAB, followed by Planning.XML.
                 Dim arrs_CabFiles As ArrayList = New ArrayList
                 ' Added Filepath to each of the elements on the array...
                 Dim m_strcommand As String = "select * from archive where [serialnumber] = ? "
@@ -520,8 +532,10 @@ Public Class functions
 
                 Loop
                 objdatareader2.Close()
+                strConnection.Close()
 
-                arrs_CabFiles.Add(strCABDocumentLocation)
+                ' The row inserted above already lists the proposal CAB.
+                If Not arrs_CabFiles.Contains(strCABDocumentLocation) Then arrs_CabFiles.Add(strCABDocumentLocation)
                 arrs_CabFiles.Add(Path.Combine(strStorageLocation & "\GeneratedOutput\" + r_objdatareader.Item("serialnumber").ToString + "\", "Planning.XML"))
 
                 ' Code pick up Config Reference settings
@@ -533,7 +547,9 @@ Public Class functions
                 ' The subject is the UID in braces, e.g. 42 gives "{42}", and the body is empty.
                 ' Sending is the last step, so a send failure leaves the files and the inserted
                 ' archive row in place and the function returns False.
-                m_CaptureCommon.send(sendTo, sendFrom, "{" + r_strUID.ToString + "}", "", emailserver, arrs_CabFiles)
+                If m_CaptureCommon.send(sendTo, sendFrom, "{" + r_strUID.ToString + "}", "", emailserver, arrs_CabFiles) <> SMTPEMail.ClassResult.RESULT_SUCESSFUL Then
+                    Return False
+                End If
 
             End If
 
@@ -542,6 +558,8 @@ Public Class functions
         Catch ex As Exception
             Tracer.Trace(ex.Message & ex.StackTrace, True, "Template Match function", False)
             Return False
+        Finally
+            If Not strOLEConnection Is Nothing Then strOLEConnection.Close()
         End Try
 
     End Function

@@ -27,8 +27,8 @@ Public Class mainform
     Private m_strversion As String = ConfigurationManager.AppSettings("Capture.Version")
     Private m_RowStyle As CellStyle
     ''' <summary>
-    ''' Shared by BtnProcess_Click and ProcessBCApplication. It stays open between clicks unless a
-    ''' reader closes it.
+    ''' Shared by BtnProcess_Click and ProcessBCApplication. BtnProcess_Click closes it when it ends,
+    ''' so each click opens it on the database chosen then.
     ''' </summary>
     Private m_objConnection As New OleDbConnection
 
@@ -106,6 +106,7 @@ Public Class mainform
         Dim connection As New ADODB.Connection
         If Not System.IO.File.Exists(r_selectedDB) Then
             ResolutionError.detailedError("Database " & r_selectedDB & " does not exist", "Selecting Database", False)
+            m_isDatabaseCorrect = False
             Exit Function
         End If
 
@@ -339,6 +340,8 @@ Public Class mainform
 
         Catch ex As Exception
             ResolutionError.detailedError(Err.Description, "Consolidating data for " + r_fieldname + " on application " + r_Serialnumber, False)
+        Finally
+            objConnection.Close()
         End Try
 
     End Sub
@@ -486,7 +489,9 @@ Public Class mainform
         Finally
 
             ' Finally also runs after the Try block's own reload, so a successful run reloads the
-            ' list twice and a failed run reloads it once.
+            ' list twice and a failed run reloads it once. Closing the shared connection also ends
+            ' a reader that an error left open.
+            m_objConnection.Close()
             BtnDisplay_Click(sender, e)
             Me.Update()
 
@@ -573,6 +578,7 @@ Public Class mainform
 
             If Not v_FileCreationSuccessful = 1 Then
                 MsgBox("Error creating CAB file" & v_struid & v_FullFilePath)
+                dataReader.Close()
                 Return False
             End If
             v_ReturnVal = m_objSAPApplication.DocumentAdd(v_FullPathCabFile)

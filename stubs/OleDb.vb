@@ -3,6 +3,7 @@
 ' hand on to SQLite through Mono.Data.Sqlite: Data Source names the file (an SQLite file named
 ' .mdb), the rest of the connection string is accepted. The given Jet SQL is turned into SQLite's
 ' dialect: #...# dates, True/False as -1/0, + joining text, "..." strings, Left(), ? by position.
+Imports System.Globalization
 Imports System.IO
 Imports System.Text
 Imports Mono.Data.Sqlite
@@ -181,7 +182,10 @@ Namespace Global.System.Data.OleDb
                         If finish < 0 Then finish = jet.Length - 1
                         Dim inside As String = jet.Substring(index + 1, finish - index - 1)
                         If c = "#"c Then
-                            inside = "'" & DateTime.Parse(inside).ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                            ' Jet reads a date month first, and day first only where that is no date.
+                            Dim stamp As Date
+                            If Not DateTime.TryParse(inside, CultureInfo.InvariantCulture, DateTimeStyles.None, stamp) Then stamp = DateTime.Parse(inside, CultureInfo.GetCultureInfo("en-GB"))
+                            inside = "'" & stamp.ToString("yyyy-MM-dd HH:mm:ss") & "'"
                         ElseIf c = """"c Then
                             inside = "'" & inside.Replace("'", "''") & "'"
                         Else
@@ -250,7 +254,7 @@ Namespace Global.System.Data.OleDb
                 command.Parameters.Clear()
             End If
             Dim owner As OleDbConnection = If(behavior = CommandBehavior.CloseConnection, Connection, Nothing)
-            Return New OleDbDataReader(command.ExecuteReader(), owner)
+            Return New OleDbDataReader(command, owner)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -258,12 +262,15 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbDataReader
+        Private ReadOnly m_command As SqliteCommand
         Private ReadOnly m_reader As SqliteDataReader
         Private ReadOnly m_owner As OleDbConnection
         Private m_onRow As Boolean
 
-        Friend Sub New(ByVal reader As SqliteDataReader, ByVal owner As OleDbConnection)
-            m_reader = reader
+        ''' <summary>Closing the reader releases its statement, so that its connection can close.</summary>
+        Friend Sub New(ByVal command As SqliteCommand, ByVal owner As OleDbConnection)
+            m_command = command
+            m_reader = command.ExecuteReader()
             m_owner = owner
         End Sub
 
@@ -313,6 +320,7 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Close()
             m_reader.Close()
+            m_command.Dispose()
             If m_owner IsNot Nothing Then m_owner.Close()
         End Sub
     End Class

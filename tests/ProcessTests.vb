@@ -11,17 +11,26 @@ Public Class ProcessTests
         Dim ws As New Workspace
         Dim number As String = Serial()
         ws.Householder(number, "Smith")
-        Using form As GUI.mainform = Workspace.Start()
-            form.RibbonButton3.PerformClick()
-            form.RibbonButton4.PerformClick()
-            Assert.Equal(1, form.DataGrid1.Rows.Count)
-        End Using
+        ' A day-first machine: the dates it stores must still be today's.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Using form As GUI.mainform = Workspace.Start()
+                form.RibbonButton3.PerformClick()
+                form.RibbonButton4.PerformClick()
+                Assert.Equal(1, form.DataGrid1.Rows.Count)
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE SerialNumber = @p0 AND NOT (date(SAS_ToProcess) = @p1 AND date(ProcessedWhen) = @p1 AND date(Created) = @p1)", number, Date.Today.ToString("yyyy-MM-dd")))
         Dim output As String = Path.Combine(ws.Folder("storage"), "GeneratedOutput", number)
         Dim proposal As New XmlDocument
         proposal.Load(Path.Combine(output, "FullplanningProposal.XML"))
         Assert.Equal("Smith", proposal.SelectSingleNode("/Proposal/Contacts/Applicant/PersonSurname").InnerText)
         Assert.Equal(number, proposal.SelectSingleNode("/Proposal/RefNum").InnerText)
         Assert.Equal("DC-00" & number, proposal.SelectSingleNode("/Proposal/FormattedRefNum").InnerText)
+        Assert.Equal({number & "p1.CAB", number & "d1.CAB"}, proposal.SelectNodes("//FileAttachment/CABFilename").Cast(Of XmlNode).Skip(1).Select(Function(n) n.InnerText))
         Dim wrapper As New XmlDocument
         wrapper.Load(Path.Combine(output, "Planning.XML"))
         Assert.Equal("FullplanningProposal.XML", wrapper.SelectSingleNode("//Householder/FileAttachment/FileName").InnerText)
@@ -35,6 +44,44 @@ Public Class ProcessTests
         Assert.Contains("filename=""" & number & "d1.CAB""", message)
         Assert.Contains("filename=""Planning.XML""", message)
         Assert.Equal("", ws.ErrorLog)
+        ' Every archive connection is closed again: the last one to close removes the WAL file.
+        Assert.False(File.Exists(ws.Archive & "-wal"))
+    End Sub
+
+    <Fact>
+    Public Sub A_mail_that_cannot_be_sent_leaves_the_application_unprocessed()
+        Dim ws As New Workspace
+        ws.Householder("401", "Smith")
+        ' Nothing listens on this loopback address.
+        Workspace.Configure("Capture.smtpserver", "127.0.0.2")
+        Try
+            Using form As GUI.mainform = Workspace.Start()
+                form.RibbonButton3.PerformClick()
+                form.RibbonButton4.PerformClick()
+                Assert.Equal(2, form.DataGrid1.Rows.Count)
+            End Using
+        Finally
+            Workspace.Configure("Capture.smtpserver", "127.0.0.1")
+        End Try
+        Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE imagereference LIKE '401%' AND Processed = -1"))
+        Assert.Contains("Failed to Process application for UID = 123-999-401", ws.ErrorLog)
+    End Sub
+
+    <Fact>
+    Public Sub The_database_chosen_after_a_run_is_the_one_processed_next()
+        Dim ws As New Workspace
+        ws.Householder("411", "Smith")
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            form.RibbonButton4.PerformClick()
+            Dim other As New Workspace
+            other.Householder("412", "Brown")
+            form.OpenFileDialog1.FileName = other.Archive
+            form.BtnChooseDB.PerformClick()
+            form.RibbonButton3.PerformClick()
+            form.RibbonButton4.PerformClick()
+            Assert.Equal(0L, Workspace.Execute(other.Archive, "SELECT count(*) FROM archive WHERE Processed <> -1"))
+        End Using
     End Sub
 
     <Fact>
