@@ -150,6 +150,7 @@ Public Class CaptureCommon
                     ResolutionError.WriteErrorOnly(ex.InnerException.ToString, "InnerException details")
                     ex = ex.InnerException
                 End While
+                send = ClassResult.RESULT_ERROR_MESSAGE_SEND
             End Try
         Catch ex As Exception
             errorMessage = ex.ToString
@@ -303,15 +304,15 @@ Public Class CaptureCommon
     End Function
 
     Public Shared Function PopulateFileAttachmentLeaves(ByRef r_ConnString As String, ByRef r_objDataReader As System.Data.OleDb.OleDbDataReader, ByVal v_objXMLdocument As System.Xml.XmlDocument, ByRef r_XMLFilename As String, ByVal v_apptype As String) As Boolean
+        Dim m_conConnection As New System.Data.OleDb.OleDbConnection
+        ' The update runs on a second connection because the first one is busy with the open
+        ' reader over the same archive table.
+        Dim m_conConnection1 As New System.Data.OleDb.OleDbConnection
         Try
 
-            Dim m_conConnection As New System.Data.OleDb.OleDbConnection
             m_conConnection.ConnectionString = r_ConnString
             m_conConnection.Open()
 
-            ' The update runs on a second connection because the first one is busy with the open
-            ' reader over the same archive table.
-            Dim m_conConnection1 As New System.Data.OleDb.OleDbConnection
             m_conConnection1.ConnectionString = r_ConnString
 
             Dim m_strsql As String = "select * from archive where [serialnumber] = ?"
@@ -406,7 +407,7 @@ Public Class CaptureCommon
                     m_conConnection1.Close()
 
                     m_objCommon = New Common
-                    m_objCommon.addfileAttachmentLeavesPP(v_objXMLdocument, m_check_name, m_memo1, m_objDataReccord("cabfilename").ToString, v_apptype)
+                    m_objCommon.addfileAttachmentLeavesPP(v_objXMLdocument, m_check_name, m_memo1, m_strarchivepath, v_apptype)
                 End If
 
 
@@ -429,6 +430,10 @@ Public Class CaptureCommon
             MsgBox(ex.Message)
             MsgBox(ex.Source)
             Return False
+        Finally
+            ' Closing the connection also ends its reader on the early returns.
+            m_conConnection.Close()
+            m_conConnection1.Close()
         End Try
 
 
@@ -630,6 +635,7 @@ Public Class CaptureCommon
             While v_strWrapperFields.Read
                 addDetailsPlanning(XMLDoc, v_strWrapperFields("ScanImageFieldName"), r_objDataReader, v_strWrapperFields("XMLelementName"), v_strWrapperFields("XMLParentage"))
             End While
+            v_strWrapperFields.Close()
         Catch ex As Exception
             ResolutionError.detailedError(ex.Message, "Populating Wrapper Fields", False)
         End Try
@@ -679,8 +685,9 @@ Public Class CaptureCommon
     End Function
 
     Public Function GetApplicationFormInfo(ByRef r_templateID As String, ByRef r_fieldname As String) As String
+        Dim m_dbConn As OleDb.OleDbConnection
         Try
-            Dim m_dbConn As OleDb.OleDbConnection = MakeMetaDataConnection()
+            m_dbConn = MakeMetaDataConnection()
             ' A column name cannot be bound as a parameter, so r_fieldname must be a real
             ' applicationforms column. The subquery must return one row, so templateid must match
             ' a single appformpages row.
@@ -701,12 +708,15 @@ Public Class CaptureCommon
             Return m_results
         Catch ex As Exception
             ResolutionError.detailedError(ex.Message, "Getting application form information", False)
+        Finally
+            If m_dbConn IsNot Nothing Then m_dbConn.Close()
         End Try
     End Function
 
     Public Function GetmasterTemplateID(ByRef r_templateID As Object) As String
+        Dim m_dbConn As OleDb.OleDbConnection
         Try
-            Dim m_dbConn As OleDb.OleDbConnection = MakeMetaDataConnection()
+            m_dbConn = MakeMetaDataConnection()
             Dim m_MetaDataDataReader As OleDb.OleDbDataReader
             ' pagenumber is compared as text, so the column must hold the string '1'.
             Dim m_strsql As String = "select templateid from appformpages where id_appform = (select id_appform from appformpages where templateid=?) and pagenumber='1'"
@@ -727,6 +737,8 @@ Public Class CaptureCommon
 
         Catch ex As Exception
             ResolutionError.detailedError(ex.Message, "Getting master Template ID", False)
+        Finally
+            If m_dbConn IsNot Nothing Then m_dbConn.Close()
         End Try
     End Function
 
@@ -770,8 +782,11 @@ Public Class CaptureCommon
                                     lblnupdate = True
                                     ' A NUM column holding 0 counts as unset. Only non-null FLD,
                                     ' NUM, MEM and YN columns qualify.
-                                    If (UCase(Left(l_fldname, 3)) = "NUM" And objTargetField(i) = 0) Then lblnupdate = False
-                                    If lblnupdate Then updatesql = "update archive set " & l_fldname & " = '" & objTargetField(i) & "' where recordid = " & m_objMainField("recordid")
+                                    If (UCase(Left(l_fldname, 3)) = "NUM" AndAlso objTargetField(i) = 0) Then lblnupdate = False
+                                    If lblnupdate Then
+                                        updatesql = "update archive set " & l_fldname & " = ? where recordid = ?"
+                                        getArchiveDataSet(updatesql, m_strconnection, objTargetField(i), m_objMainField("recordid")).Close()
+                                    End If
                                 End If
                             End If
                         Next
@@ -856,7 +871,8 @@ Public Class CaptureCommon
             For Each m_objParameter As Object In r_parameters
                 m_cmdDBCommand.Parameters.AddWithValue("?", m_objParameter)
             Next
-            m_objResultSet = m_cmdDBCommand.ExecuteReader()
+            ' Closing the returned reader closes its connection.
+            m_objResultSet = m_cmdDBCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return m_objResultSet
         Catch ex As Exception
@@ -880,7 +896,8 @@ Public Class CaptureCommon
             " FROM (AppFormPages INNER JOIN Fields ON AppFormPages.ID_AppFormPage = Fields.ID_AppFormPage) INNER JOIN XMLdocFields ON Fields.ID_XMLDocField = XMLdocFields.ID_XMLDocField" & _
                         " WHERE (((AppFormPages.ID_AppForm)=" & v_appformID & "));"
 
-            m_objResultSet = getMetaDataSet(m_strsql, m_dbconn)
+            ' Closing the returned reader closes this connection.
+            m_objResultSet = New OleDb.OleDbCommand(m_strsql, m_dbconn).ExecuteReader(CommandBehavior.CloseConnection)
             Return m_objResultSet
 
         Catch ex As Exception

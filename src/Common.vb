@@ -720,7 +720,7 @@ Public Class Common : Inherits SMTPEMail
                                     l_blncheckfieldvalue = True
 
                                     ' Has the field been updated before
-                                    If UCase(Left(l_strfieldname, 3)) = "NUM" And ldrArchivefetch.Item(l_lngCounter1) = 0 Then
+                                    If UCase(Left(l_strfieldname, 3)) = "NUM" AndAlso ldrArchivefetch.Item(l_lngCounter1) = 0 Then
                                         l_blncheckfieldvalue = False
                                     End If
                                     ' If field has been updated before, update it

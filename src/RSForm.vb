@@ -145,7 +145,10 @@ Public Class RSForm
             End Try
         End Get
         Set(ByVal Value As String)
-            m_objRSObject.ErrorMessage = Value
+            Try
+                m_objRSObject.ErrorMessage = Value
+            Catch Exc As Exception
+            End Try
         End Set
     End Property
 

@@ -120,8 +120,7 @@ Public Class RSObject
 
             ' The whole document is saved on every entry, so each write costs the full file size.
             m_objErrorLog.DocumentElement.AppendChild(objErrorNode)
-            Save()
-            Return True
+            Return Save()
         Catch ex As Exception
             Return False
         End Try

@@ -149,7 +149,10 @@ Public Class RSUserControl
             End Try
         End Get
         Set(ByVal Value As String)
-            m_objRSObject.ErrorMessage = Value
+            Try
+                m_objRSObject.ErrorMessage = Value
+            Catch Ex As Exception
+            End Try
         End Set
     End Property
 

@@ -30,6 +30,7 @@ Public Class ResolutionError
             ' ShowDialog blocks, so the log entry is written only after the user closes the
             ' dialog.
             errObj.ShowDialog()
+            errObj.Dispose()
 
         End If
 
