@@ -144,6 +144,7 @@ Public Class Common
                     Tracer.Trace("InnerException details" & e1.InnerException.ToString(), True, "", False)
                     e1 = e1.InnerException
                 End While
+                Return ClassResult.RESULT_ERROR_MESSAGE_SEND
             End Try
         Catch e As Exception
             errorMessage = e.ToString()
@@ -290,17 +291,17 @@ Public Class Common
     Public Shared Function PopulateFileAttachmentLeaves(ByRef r_ConnString As String, _
     ByRef r_objDataReader As OleDbDataReader, ByVal v_objXMLdocument As Xml.XmlDocument, _
     ByRef r_XMLFilename As String, ByVal v_apptype As String) As Boolean
+        'Deal with the wrapper file attachment leaves
+        Dim v_conn As OleDbConnection = New OleDbConnection()
+        ' A second connection is needed because v_conn stays busy with the open reader for the
+        ' whole loop, and a connection with an open reader cannot run another command.
+        Dim v_connUpdate As OleDbConnection = New OleDbConnection()
         Try
 
             'Create a code block that looks at all the images and creates a cab file for them - updates the 
             'passed datasets with those cabfilenames.
 
 
-            'Deal with the wrapper file attachment leaves
-            Dim v_conn As OleDbConnection = New OleDbConnection()
-            ' A second connection is needed because v_conn stays busy with the open reader for the
-            ' whole loop, and a connection with an open reader cannot run another command.
-            Dim v_connUpdate As OleDbConnection = New OleDbConnection()
             v_conn.ConnectionString = r_ConnString
             v_conn.Open()
             v_connUpdate.ConnectionString = r_ConnString
@@ -374,11 +375,9 @@ Public Class Common
                     ' next one.
                     v_connUpdate.Close()
                     Dim p_objSerialNumberCAb As New GUI.Common
-                    ' The reader keeps each row as it was read, so cabfilename here is the value
-                    ' stored before the update above. The new CAB path written on v_connUpdate is
-                    ' not reflected in it.
+                    ' The CAB name is the one just made and stored by the update above.
                     p_objSerialNumberCAb.addfileAttachmentLeavesPP(v_objXMLdocument, v_CABFilename, _
-                                v_filedescription, v_objdatareader("cabfilename").ToString, v_apptype)
+                                v_filedescription, v_strCABfullPath, v_apptype)
 
                 End If
 
@@ -397,6 +396,10 @@ Public Class Common
             MsgBox(e.Message)
             MsgBox(e.Source)
             Return False
+        Finally
+            ' Closing the connection also ends its reader on the early returns.
+            v_conn.Close()
+            v_connUpdate.Close()
         End Try
     End Function
     Public Function addapplicationformLeaves(ByVal v_objXMLdocument As System.Xml.XmlDocument, _
@@ -565,6 +568,7 @@ Public Class Common
                 addDetailsPlanning(XMLDoc, v_dbread.Item("ScanImageFieldName"), r_objDataReader, v_dbread.Item("XMLelementName"), _
                     v_dbread.Item("XMLParentage"))
             End While
+            v_dbread.Close()
         Catch ex As Exception
             Tracer.Trace(ex.Message, True, "Populating Wrapper Fields", False)
         End Try
@@ -605,8 +609,9 @@ Public Class Common
     End Function
     Public Function GetApplicationFormInfo(ByRef r_templateID As String, ByRef r_fieldname As String) As String
         'returns contents of the specified field for the specified appform 
+        Dim v_conn As OleDb.OleDbConnection
         Try
-            Dim v_conn As OleDb.OleDbConnection = MakeMetaDataConnection()
+            v_conn = MakeMetaDataConnection()
             ' Column names cannot be bound as parameters, so r_fieldname goes into the SQL text
             ' and only the template ID is bound. If no row is found, reading column 0 throws, and
             ' the function logs the error and returns Nothing.
@@ -622,13 +627,16 @@ Public Class Common
         Catch e As Exception
             Tracer.Trace("Getting application form information. " + e.Message, True, "", False)
 
+        Finally
+            If Not v_conn Is Nothing Then v_conn.Close()
         End Try
 
     End Function
     Public Function GetmasterTemplateID(ByRef r_templateID) As String
         'For the selected appform - returns the master template ID (all fields and attachments will be attached to this form)
+        Dim v_conn As OleDb.OleDbConnection
         Try
-            Dim v_conn As OleDb.OleDbConnection = MakeMetaDataConnection()
+            v_conn = MakeMetaDataConnection()
             ' pagenumber is compared as the text '1'. Page 1 of the form that owns the given
             ' template supplies the master template.
             Dim v_sql As String = "select templateid from appformpages where id_appform = " & _
@@ -646,6 +654,8 @@ Public Class Common
             End If
         Catch e As Exception
             Tracer.Trace("Getting master Template ID. " & e.Message, True, "", False)
+        Finally
+            If Not v_conn Is Nothing Then v_conn.Close()
         End Try
     End Function
     Public Function consolidate(ByVal m_strconnection As String)
@@ -694,12 +704,12 @@ Public Class Common
                             If checkfieldname(v_fieldname) Then
                                 If Not IsDBNull(v_objdatacopy.Item(v_counterIn)) Then
                                     v_boolok = True
-                                    If UCase(Left(v_fieldname, 3)) = "NUM" And v_objdatacopy.Item(v_counterIn) = 0 Then
+                                    If UCase(Left(v_fieldname, 3)) = "NUM" AndAlso v_objdatacopy.Item(v_counterIn) = 0 Then
                                         v_boolok = False
                                     End If
                                     If v_boolok Then
-                                        v_strSQL = "update archive set " & v_fieldname & " = '" & _
-                                        v_objdatacopy.Item(v_counterIn) & "' where recordid = " & v_objdatareader("recordid")
+                                        v_strSQL = "update archive set " & v_fieldname & " = ? where recordid = ?"
+                                        getArchiveDataSet(v_strSQL, m_strconnection, v_objdatacopy.Item(v_counterIn), v_objdatareader("recordid")).Close()
 
                                     End If
                                 End If
@@ -778,8 +788,8 @@ Public Class Common
         ByVal ParamArray v_params() As Object) As OleDbDataReader
         'A single data reader will be returned
         Try
-            ' The connection opened here is not tied to the reader, so closing the returned reader
-            ' leaves the connection open.
+            ' The connection opened here is tied to the reader, so closing the returned reader
+            ' closes the connection.
             Dim v_metadataconn As OleDbConnection = MakeArchiveDataConnection(r_connstring)
             Dim v_datareader As OleDbDataReader
             Dim v_dbcommand As OleDbCommand = New OleDbCommand(r_strsql, v_metadataconn)
@@ -787,7 +797,7 @@ Public Class Common
             For Each v_param As Object In v_params
                 v_dbcommand.Parameters.AddWithValue("?", If(v_param, ""))
             Next
-            v_datareader = v_dbcommand.ExecuteReader()
+            v_datareader = v_dbcommand.ExecuteReader(CommandBehavior.CloseConnection)
             Return v_datareader
         Catch e As Exception
             Tracer.Trace("Carrying out SQL action against archive database." & e.Message, True, "", False)
@@ -803,7 +813,8 @@ Public Class Common
                           "XMLdocFields.XMLParentage  FROM (AppFormPages INNER JOIN Fields ON AppFormPages.ID_AppFormPage = " & _
                            "Fields.ID_AppFormPage) INNER JOIN XMLdocFields ON Fields.ID_XMLDocField = XMLdocFields." & _
                            "ID_XMLDocField WHERE (((AppFormPages.ID_AppForm)=" & v_appformID & "));"
-            Return getMetaDataSet(v_strsql, v_oledbconnection)
+            ' Closing the returned reader closes this connection.
+            Return New OleDbCommand(v_strsql, v_oledbconnection).ExecuteReader(CommandBehavior.CloseConnection)
         Catch e As Exception
             Tracer.Trace("Getting Wrapper Questions. " & e.Message, True, "", False)
         End Try

@@ -40,9 +40,9 @@ Public Class CaptureCommon
     ''' </summary>
     Public Function PopulateGenericItems(ByRef m_objResolutionXMLDoc As Xml.XmlDocument, ByRef r_objDataReader As OleDb.OleDbDataReader) As Boolean
         Dim addSQL As Boolean
+        Dim dbconn1 As OleDb.OleDbConnection
         Try
 
-            Dim dbconn1 As OleDb.OleDbConnection
             dbconn1 = MakeMetaDataConnection()
             Dim strsql As String
             strsql = "SELECT Fields.*, AppFormPages.TemplateID  FROM AppFormPages INNER JOIN Fields ON AppFormPages.ID_AppFormPage = Fields.ID_AppFormPage WHERE (((AppFormPages.TemplateID)=?));"
@@ -86,6 +86,8 @@ Public Class CaptureCommon
         Catch ex As Exception
             ResolutionError.detailedError(ex.Message, "Error in PopulateGenericItems", False)
             PopulateGenericItems = False
+        Finally
+            If Not dbconn1 Is Nothing Then dbconn1.Close()
         End Try
 
     End Function
@@ -147,6 +149,7 @@ Public Class CaptureCommon
                     expsendFinal = expsendFinal.InnerException
 
                 End While
+                Return ClassResult.RESULT_ERROR_MESSAGE_SEND
             End Try
         Catch exp As Exception
             ' The full exception text is kept in errorMessage but not logged here.
@@ -355,18 +358,17 @@ Public Class CaptureCommon
                                                         ByVal v_objXMLdocument As XmlDocument, _
                                                         ByRef r_XMLFilename As String, _
                                                         ByVal v_apptype As String) As Boolean
+        Dim dbconn As OleDb.OleDbConnection
+        Dim dbconn1 As OleDb.OleDbConnection
 
         Try
             Dim dbreader As OleDb.OleDbDataReader
             Dim dbcmd As OleDb.OleDbCommand
 
-            Dim dbconn As OleDb.OleDbConnection
-
             dbconn = New OleDb.OleDbConnection
             dbconn.ConnectionString = r_ConnString
             dbconn.Open()
 
-            Dim dbconn1 As OleDb.OleDbConnection
             ' Updates use a second connection, so dbconn carries only the archive reader while
             ' rows change. It is opened on first use at each row and closed after it.
             dbconn1 = New OleDb.OleDbConnection
@@ -455,7 +457,7 @@ Public Class CaptureCommon
                     dbconn1.Close()
 
                     Dim cCommon As New Common()
-                    cCommon.addfileAttachmentLeavesPP(v_objXMLdocument, FileName, mem01, dbreader("cabfilename").ToString(), v_apptype)
+                    cCommon.addfileAttachmentLeavesPP(v_objXMLdocument, FileName, mem01, CABFileName, v_apptype)
                 End If
             End While
             dbreader.Close()
@@ -476,6 +478,10 @@ Public Class CaptureCommon
             MsgBox(exp.Message)
             MsgBox(exp.Source)
             PopulateFileAttachmentLeaves = False
+        Finally
+            ' Closing the connection also ends its reader on the early returns.
+            If Not dbconn Is Nothing Then dbconn.Close()
+            If Not dbconn1 Is Nothing Then dbconn1.Close()
 
 
         End Try
@@ -695,6 +701,7 @@ Public Class CaptureCommon
             While WrapperQuestionDataReader.Read
                 addDetailsPlanning(XMLDoc, WrapperQuestionDataReader("ScanImageFieldName"), r_objDataReader, WrapperQuestionDataReader("XMLelementName"), WrapperQuestionDataReader("XMLParentage"))
             End While
+            WrapperQuestionDataReader.Close()
 
         Catch exp As Exception
             ResolutionError.detailedError(exp.Message, "Populating Wrapper Fields", False)
@@ -747,8 +754,8 @@ Public Class CaptureCommon
     End Function
 
     Public Function GetApplicationFormInfo(ByRef r_templateID As String, ByRef r_fieldname As String) As String
+        Dim dbconn As OleDb.OleDbConnection
         Try
-            Dim dbconn As OleDb.OleDbConnection
             Dim dbcmd As OleDb.OleDbCommand
             Dim dbreader As OleDb.OleDbDataReader
             Dim strsql As String
@@ -775,6 +782,8 @@ Public Class CaptureCommon
 
         Catch exp As Exception
             ResolutionError.detailedError(exp.Message, "Getting application form information", False)
+        Finally
+            If Not dbconn Is Nothing Then dbconn.Close()
         End Try
     End Function
 
@@ -783,8 +792,8 @@ Public Class CaptureCommon
     ''' the text '1'.
     ''' </summary>
     Public Function GetmasterTemplateID(ByRef r_templateID) As String
+        Dim dbconn As OleDb.OleDbConnection
         Try
-            Dim dbconn As OleDb.OleDbConnection
             Dim dbcmd As OleDb.OleDbCommand
             Dim dbreader As OleDb.OleDbDataReader
             Dim strsql As String
@@ -810,6 +819,8 @@ Public Class CaptureCommon
 
         Catch exp As Exception
             ResolutionError.detailedError(exp.Message, "Getting master Template ID", False)
+        Finally
+            If Not dbconn Is Nothing Then dbconn.Close()
         End Try
     End Function
 
@@ -854,16 +865,16 @@ Public Class CaptureCommon
                                     'nothing
                                 Else
                                     okfld = True
-                                    ' And does not short-circuit, so rowreader(j) = 0 is evaluated
-                                    ' for every non-null field. A text value that cannot convert
-                                    ' to a number throws and stops consolidation for all remaining
-                                    ' template IDs. NUM fields holding zero count as empty.
-                                    If UCase(Left(fieldname, 3)) = "NUM" And rowreader(j) = 0 Then
+                                    ' AndAlso compares with zero only a NUM field, so text in other
+                                    ' fields is never converted. NUM fields holding zero count as
+                                    ' empty.
+                                    If UCase(Left(fieldname, 3)) = "NUM" AndAlso rowreader(j) = 0 Then
                                         okfld = False
                                     End If
 
                                     If okfld Then
-                                        strsql = "update archive set " & fieldname & " = '" & rowreader(j) & "' where recordid = " & rowdatareader("recordid")
+                                        strsql = "update archive set " & fieldname & " = ? where recordid = ?"
+                                        getArchiveDataSet(strsql, m_strconnection, rowreader(j), rowdatareader("recordid")).Close()
                                     End If
                                 End If
 
@@ -968,7 +979,8 @@ Public Class CaptureCommon
 
     End Function
     ''' <summary>
-    ''' Opens a new archive connection for each call. Returns Nothing after logging on failure.
+    ''' Opens a new archive connection for each call, which closing the returned reader closes.
+    ''' Returns Nothing after logging on failure.
     ''' </summary>
     Private Function getArchiveDataSet(ByRef r_strsql As String, ByRef r_connstring As String) As OleDb.OleDbDataReader
         Try
@@ -976,7 +988,7 @@ Public Class CaptureCommon
             Dim dbcmdnewc As New OleDb.OleDbCommand(r_strsql, dbconnc1)
             dbcmdnewc.CommandType = CommandType.Text
             Dim datareadArchive As OleDb.OleDbDataReader
-            datareadArchive = dbcmdnewc.ExecuteReader
+            datareadArchive = dbcmdnewc.ExecuteReader(CommandBehavior.CloseConnection)
             getArchiveDataSet = datareadArchive
         Catch exp As Exception
             ResolutionError.detailedError(exp.Message, "Carrying out SQL action against archive database", False)
@@ -992,7 +1004,7 @@ Public Class CaptureCommon
             For Each value As Object In v_values
                 dbcmdnewc.Parameters.AddWithValue("?", value)
             Next
-            getArchiveDataSet = dbcmdnewc.ExecuteReader
+            getArchiveDataSet = dbcmdnewc.ExecuteReader(CommandBehavior.CloseConnection)
         Catch exp As Exception
             ResolutionError.detailedError(exp.Message, "Carrying out SQL action against archive database", False)
 
@@ -1009,7 +1021,8 @@ Public Class CaptureCommon
             ' Element name and parentage come from XMLdocFields through ID_XMLDocField here, while
             ' PopulateGenericItems reads them from Fields itself.
             strsql = "SELECT Fields.ScanImageFieldName, AppFormPages.ID_AppForm, Fields.QuestionText, XMLdocFields.XMLElementName, XMLdocFields.XMLParentage  FROM (AppFormPages INNER JOIN Fields ON AppFormPages.ID_AppFormPage = Fields.ID_AppFormPage) INNER JOIN XMLdocFields ON Fields.ID_XMLDocField = XMLdocFields.ID_XMLDocField WHERE (((AppFormPages.ID_AppForm)=" & v_appformID & "));"
-            GetWrapperQuestions = getMetaDataSet(strsql, dbconn)
+            ' Closing the returned reader closes this connection.
+            GetWrapperQuestions = New OleDb.OleDbCommand(strsql, dbconn).ExecuteReader(CommandBehavior.CloseConnection)
         Catch exp As Exception
             ResolutionError.detailedError(exp.Message, "Getting Wrapper Questions", False)
         End Try

@@ -71,12 +71,12 @@ Public Class functions
          m_objConnection.ConnectionString = v_ConnectionString
          m_objConnection.Open()
          Dim strsql As String
-         ' The time is written as an Access #...# literal. Now.ToString formats it in the current
-         ' culture, so the literal follows the machine's date settings.
-         strsql = "update archive set SAS_Status = 1, SAS_ToProcess = #" & Now.ToString & "# where [serialnumber] = ?"
+         ' The time is a Date parameter, so no regional date text reaches the SQL.
+         strsql = "update archive set SAS_Status = 1, SAS_ToProcess = ? where [serialnumber] = ?"
          Sqlcmd = New OleDbCommand(strsql)
          ' OLE DB binds ? markers by position and ignores the parameter name. Parameters must be
          ' added in the order their ? markers appear in the SQL.
+         Sqlcmd.Parameters.Add("@sastoprocess", OleDbType.Date).Value = Now
          Sqlcmd.Parameters.AddWithValue("@serialnumber", v_struid.ToString)
          Sqlcmd.Connection = m_objConnection
 
@@ -89,6 +89,8 @@ Public Class functions
 
       Catch ex As Exception
          Tracer.Trace("Error in Updating SAS." & ex.Message, True, "UpdateForSAS", False)
+      Finally
+         m_objConnection.Close()
       End Try
    End Function
 
@@ -138,8 +140,8 @@ Public Class functions
    ''' description.
    ''' </summary>
    Public Function getSASStatus(ByVal v_statusid As Integer) As String
+      Dim m_metaDataConn As OleDbConnection
       Try
-         Dim m_metaDataConn As OleDbConnection
          m_metaDataConn = m_CaptureCommon.MakeMetaDataConnection
 
          Dim strSQL As String
@@ -157,6 +159,7 @@ Public Class functions
          m_metaDataConn.Close()
          Return strData
       Catch
+         If Not m_metaDataConn Is Nothing Then m_metaDataConn.Close()
          Return "Error retrieving" 'Else set value to error retrieving
       End Try
 
@@ -226,6 +229,7 @@ Public Class functions
          m_objconnection.dispose()
          Return strLocation
       Catch
+         m_objconnection.close()
          Return ""
       End Try
 
@@ -263,6 +267,7 @@ Public Class functions
          m_objconnection.close()
          Return strApplicant
       Catch
+         m_objconnection.close()
          Return ""
       End Try
 
@@ -360,6 +365,7 @@ Public Class functions
    ''' </summary>
    Private Function ApplicationSubmission(ByRef r_objdatareader As OleDbDataReader, ByRef r_connstring As String, ByRef r_strUID As String) As Boolean
       Dim strApplicationtype As String
+      Dim m_objConnection As OleDbConnection = New OleDbConnection()
       Try
          Dim strBarcodeDefinitionFielname As String
          Dim strdatagatedefinition As String
@@ -367,7 +373,6 @@ Public Class functions
          Dim blnResult As Boolean = False
          Dim objSMTP = New SMTPEMail(System.Configuration.ConfigurationSettings.AppSettings("Capture.EmailErrorLocation"), "Capture", System.Configuration.ConfigurationSettings.AppSettings("Capture.CABARCDirectory"))
 
-         Dim m_objConnection As OleDbConnection = New OleDbConnection()
          ' Every later query is keyed on this serial number, so all rows of one application are
          ' grouped by it.
          Dim v_serialnumber As String = r_objdatareader("serialnumber")
@@ -396,13 +401,16 @@ Public Class functions
                End If
             End If
          End While
+         ' The reader's connection is the shared one that GetAllArchiveRecords opened.
+         m_objdatareader.Close()
+         Me.m_objConnection.Close()
 
          m_CaptureCommon.PopulateNonTemplateInformation(m_objResolutionXMLDoc, v_serialnumber)
 
          Dim strAttachmentLeaf As String
          Dim strZipLeaf As String
          ' blnResult stays False when no master row matched or PopulateGenericItems failed. Then
-         ' nothing is saved or sent, but the function still returns True.
+         ' nothing is saved or sent, and the function returns False.
          If blnResult Then
             strAttachmentLeaf = r_strUID & ".XML"
             strZipLeaf = "FullplanningProposal.CAB"
@@ -515,6 +523,7 @@ Public Class functions
                mcollZipFilesToBeSent.Add(mreader2("cabfilename"))
             End While
             mreader2.Close()
+            m_objConnection2.Close()
 
             mcollZipFilesToBeSent.Add(strFullZipPath)
             mcollZipFilesToBeSent.Add(System.IO.Path.Combine(ConfigurationSettings.AppSettings("Capture.Storage.Location") & "\GeneratedOutput\" & r_objdatareader("serialnumber").ToString & "\", "Planning.XML"))
@@ -526,14 +535,18 @@ Public Class functions
 
             ' The subject is the UID in braces, e.g. UID 5521 gives "{5521}", and the body is
             ' empty. The recipient comes from Capture.sendToEmail.
-            m_CaptureCommon.send(strTomailAddress, address, "{" & r_strUID.ToString & "}", "", serverName, mcollZipFilesToBeSent)
+            If m_CaptureCommon.send(strTomailAddress, address, "{" & r_strUID.ToString & "}", "", serverName, mcollZipFilesToBeSent) <> SMTPEMail.ClassResult.RESULT_SUCESSFUL Then
+               Return False
+            End If
          End If
-         Return True
+         Return blnResult
       Catch ex As Exception
          ' Any failure is traced with its stack and returns False. Files already saved stay in
          ' GeneratedOutput.
          Tracer.Trace(ex.Message & ex.StackTrace, True, "Template Match function", False)
          Return False
+      Finally
+         m_objConnection.Close()
       End Try
 
    End Function

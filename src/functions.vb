@@ -326,7 +326,8 @@ Public Class functions
     ''' Loads the form's resolution template and fills it from the master-template row or rows. If
     ''' that marks a planning application, it writes FullplanningProposal.XML, records it in the
     ''' archive table, packs it into a CAB, builds Planning.XML listing every file and mails all
-    ''' CABs. A non-planning record writes and sends nothing and still returns True.
+    ''' CABs. A record with no master-template row, or whose items cannot be filled, writes and
+    ''' sends nothing and returns False.
     ''' </summary>
     Private Function ApplicationSubmission(ByRef r_objdatareader As OleDbDataReader, ByRef r_connstring As String, ByRef r_strUID As String) As Boolean
         ' This function takes in the application type and serialnumber and selects the fields that need to be added to the XML
@@ -553,7 +554,7 @@ Public Class functions
 
             End If
 
-            Return True
+            Return planningApplication
 
         Catch ex As Exception
             Tracer.Trace(ex.Message & ex.StackTrace, True, "Template Match function", False)

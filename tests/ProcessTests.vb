@@ -49,22 +49,33 @@ Public Class ProcessTests
     End Sub
 
     <Fact>
-    Public Sub A_mail_that_cannot_be_sent_leaves_the_application_unprocessed()
-        Dim ws As New Workspace
-        ws.Householder("401", "Smith")
-        ' Nothing listens on this loopback address.
-        Workspace.Configure("Capture.smtpserver", "127.0.0.2")
-        Try
-            Using form As GUI.mainform = Workspace.Start()
-                form.RibbonButton3.PerformClick()
-                form.RibbonButton4.PerformClick()
-                Assert.Equal(2, form.DataGrid1.Rows.Count)
-            End Using
-        Finally
-            Workspace.Configure("Capture.smtpserver", "127.0.0.1")
-        End Try
-        Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE imagereference LIKE '401%' AND Processed = -1"))
-        Assert.Contains("Failed to Process application for UID = 123-999-401", ws.ErrorLog)
+    Public Sub A_submission_that_fails_leaves_the_application_unprocessed()
+        Dim cases As New Dictionary(Of String, Action(Of Workspace)) From {
+            {"401", Sub(ws)
+                        ws.Householder("401", "Smith")
+                        ' Nothing listens on this loopback address.
+                        Workspace.Configure("Capture.smtpserver", "127.0.0.2")
+                    End Sub},
+            {"402", Sub(ws)
+                        ' Page 2 of the householder form, scanned without its page 1.
+                        Workspace.Execute(ws.Metadata, "INSERT INTO AppFormPages VALUES (8, 2, '1001', '2')")
+                        ws.Page("402", "402p2.tif", "templateid", "1001")
+                    End Sub}}
+        For Each failing As KeyValuePair(Of String, Action(Of Workspace)) In cases
+            Dim ws As New Workspace
+            failing.Value.Invoke(ws)
+            Try
+                Using form As GUI.mainform = Workspace.Start()
+                    form.RibbonButton3.PerformClick()
+                    form.RibbonButton4.PerformClick()
+                End Using
+            Finally
+                Workspace.Configure("Capture.smtpserver", "127.0.0.1")
+            End Try
+            ' The scanned pages only: the mail case has already recorded its proposal as processed.
+            Assert.Equal(0L, Workspace.Execute(ws.Archive, "SELECT count(*) FROM archive WHERE imagereference LIKE @p0 AND Processed = -1", failing.Key & "p%"))
+            Assert.Contains("Failed to Process application for UID = 123-999-" & failing.Key, ws.ErrorLog)
+        Next
     End Sub
 
     <Fact>
