@@ -392,6 +392,8 @@ Public Class mainform
                     Dim MyCommand1 As OleDbCommand = New OleDbCommand(SQLText, m_objConnection)
                     MyCommand1.CommandType = CommandType.Text
                     MyCommand1.Parameters.AddWithValue("@serialnumber", v_serialnumber.ToString())
+                    ' ProcessBCApplication's reader closes the connection, also when it stops early.
+                    If m_objConnection.State = ConnectionState.Closed Then m_objConnection.Open()
                     Dim DR As OleDbDataReader = MyCommand1.ExecuteReader()
                     ' For a CouncilID of "123" and serial "456" this gives "123-999-456".
                     v_UID = ConfigurationManager.AppSettings("Capture.CouncilID") + "-999-" + v_serialnumber

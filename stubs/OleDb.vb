@@ -19,6 +19,8 @@ Namespace Global.System.Data.OleDb
         Implements IDisposable
 
         Private m_sqlite As SqliteConnection
+        ''' <summary>As with Jet, a connection serves one open reader at a time.</summary>
+        Friend OpenReader As OleDbDataReader
 
         Shared Sub New()
             SqliteFunction.RegisterFunction(GetType(JetInStr))
@@ -81,6 +83,7 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Sub Close()
+            If OpenReader IsNot Nothing Then OpenReader.Close()
             If m_sqlite IsNot Nothing Then
                 m_sqlite.Dispose()
                 m_sqlite = Nothing
@@ -224,6 +227,7 @@ Namespace Global.System.Data.OleDb
         End Function
 
         Friend Function Prepare() As SqliteCommand
+            If Connection.OpenReader IsNot Nothing Then Throw New InvalidOperationException("There is already an open DataReader associated with this Connection which must be closed first.")
             Dim command As New SqliteCommand(Translate(CommandText), Connection.Sqlite)
             If Transaction IsNot Nothing Then command.Transaction = Transaction.Inner
             For i As Integer = 0 To Parameters.Count - 1
@@ -253,8 +257,8 @@ Namespace Global.System.Data.OleDb
                 command.CommandText = "SELECT 1 WHERE 0"
                 command.Parameters.Clear()
             End If
-            Dim owner As OleDbConnection = If(behavior = CommandBehavior.CloseConnection, Connection, Nothing)
-            Return New OleDbDataReader(command, owner)
+            Connection.OpenReader = New OleDbDataReader(command, Connection, behavior = CommandBehavior.CloseConnection)
+            Return Connection.OpenReader
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -264,14 +268,17 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbDataReader
         Private ReadOnly m_command As SqliteCommand
         Private ReadOnly m_reader As SqliteDataReader
-        Private ReadOnly m_owner As OleDbConnection
+        Private ReadOnly m_connection As OleDbConnection
+        Private ReadOnly m_closeConnection As Boolean
         Private m_onRow As Boolean
 
-        ''' <summary>Closing the reader releases its statement, so that its connection can close.</summary>
-        Friend Sub New(ByVal command As SqliteCommand, ByVal owner As OleDbConnection)
+        ''' <summary>Closing the reader releases its statement and its connection for the next
+        ''' command, and closes the connection too where it was opened with CloseConnection.</summary>
+        Friend Sub New(ByVal command As SqliteCommand, ByVal connection As OleDbConnection, ByVal closeConnection As Boolean)
             m_command = command
             m_reader = command.ExecuteReader()
-            m_owner = owner
+            m_connection = connection
+            m_closeConnection = closeConnection
         End Sub
 
         Public Function Read() As Boolean
@@ -319,9 +326,10 @@ Namespace Global.System.Data.OleDb
         End Property
 
         Public Sub Close()
+            If m_connection.OpenReader Is Me Then m_connection.OpenReader = Nothing
             m_reader.Close()
             m_command.Dispose()
-            If m_owner IsNot Nothing Then m_owner.Close()
+            If m_closeConnection Then m_connection.Close()
         End Sub
     End Class
 

@@ -139,6 +139,21 @@ Public Class ProcessTests
     End Sub
 
     <Fact>
+    Public Sub Version_1_2_goes_on_to_the_next_application_after_a_CAB_failure()
+        Dim ws As New Workspace("1.2")
+        ws.Page("621", "621p1.tif", "is_fullplans", -1)
+        File.Delete(Path.Combine(ws.Folder("images"), "621p1.tif"))
+        ws.Page("622", "622p1.tif", "is_fullplans", -1)
+        Using form As GUI.mainform = Workspace.Start()
+            form.RibbonButton3.PerformClick()
+            form.RibbonButton4.PerformClick()
+        End Using
+        ' The CAB error's message box alone: no processing error follows it.
+        Assert.Single(Workspace.Shown)
+        Assert.Equal("622", Workspace.Execute(ws.Archive, "SELECT group_concat(SerialNumber) FROM archive WHERE Processed = -1"))
+    End Sub
+
+    <Fact>
     Public Sub Version_1_2_reports_a_page_of_no_supported_type()
         Dim ws As New Workspace("1.2")
         ws.Page("611", "611p1.tif", "templateid", "20001")
