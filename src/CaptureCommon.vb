@@ -45,8 +45,8 @@ Public Class CaptureCommon
     ''' scanimagefieldname. It returns False only when something throws, and that is logged first.
     ''' </summary>
     Public Function PopulateGenericItems(ByRef m_objResolutionXMLDoc As System.Xml.XmlDocument, ByRef r_objDataReader As System.Data.OleDb.OleDbDataReader) As Boolean
+        Dim m_dbconn As OleDb.OleDbConnection
         Try
-            Dim m_dbconn As OleDb.OleDbConnection
             Dim m_strsql As String
             Dim m_objResultSet As OleDb.OleDbDataReader
             m_dbconn = MakeMetaDataConnection()
@@ -91,6 +91,8 @@ Public Class CaptureCommon
         Catch ex As Exception
             ResolutionError.detailedError(ex.Message, "Error in PopulateGenericItems", False)
             Return False
+        Finally
+            If m_dbconn IsNot Nothing Then m_dbconn.Close()
         End Try
 
     End Function
