@@ -204,7 +204,7 @@ Public Class SMTPEMail
                 Dim v_lngResult As Integer
                 Dim strCABCommand As String
 
-                strCABCommand = GetCARBARCCommandLine(v_strCABFullPath, v_strFileToCompressFullPath)
+                strCABCommand = GetCABARCCommandLine(v_strCABFullPath, v_strFileToCompressFullPath)
                 ' An empty command comes back only when building it threw.
                 If strCABCommand = "" Then
                     errormessage = ClassResult.RESULT_ERROR_CABARC_COMMAND_LINE.ToString
@@ -266,7 +266,7 @@ Public Class SMTPEMail
         End Try
     End Function
 
-    Public Function GetCARBARCCommandLine(ByVal v_strCABFullPath As String, ByVal v_strFileToCompressFullPath As String) As String
+    Public Function GetCABARCCommandLine(ByVal v_strCABFullPath As String, ByVal v_strFileToCompressFullPath As String) As String
         Dim strBaseCommand As String
 
         Try
@@ -276,10 +276,10 @@ Public Class SMTPEMail
             strBaseCommand = Chr(34) & CABARCPath & Chr(34) & " n"
             strBaseCommand = strBaseCommand & " " & Chr(34) & v_strCABFullPath & Chr(34) & " " & Chr(34) & v_strFileToCompressFullPath & Chr(34)
 
-            GetCARBARCCommandLine = strBaseCommand
+            GetCABARCCommandLine = strBaseCommand
         Catch e As Exception
             errormessage = e.ToString
-            GetCARBARCCommandLine = ""
+            GetCABARCCommandLine = ""
         End Try
     End Function
 

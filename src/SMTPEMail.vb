@@ -124,7 +124,7 @@ Public Class SMTPEMail
             ' file.
             If CABARCExists Then
                 Dim lngCount As Integer, l_ObjAttachement As System.Web.Mail.MailAttachment
-                Dim r_Result As ClassResult
+                Dim l_Result As ClassResult
                 Dim l_strCABAttachment As String, l_strCABAttachmentPath As String
 
                 For lngCount = 0 To v_strCABAttachements.Count - 1
@@ -133,10 +133,10 @@ Public Class SMTPEMail
                     ' example, C:\data\report.txt becomes C:\data\report.CAB. Two sources with
                     ' the same base name in one directory map to the same CAB.
                     l_strCABAttachmentPath = GetCABFileFullPath(l_strCABAttachment)
-                    r_Result = CreateCABFile(l_strCABAttachmentPath, l_strCABAttachment)
+                    l_Result = CreateCABFile(l_strCABAttachmentPath, l_strCABAttachment)
 
 
-                    Select Case r_Result
+                    Select Case l_Result
                         Case ClassResult.RESULT_SUCESSFUL
                             l_ObjAttachement = New System.Web.Mail.MailAttachment(l_strCABAttachmentPath)
                             If l_ObjAttachement Is Nothing Then
@@ -147,7 +147,7 @@ Public Class SMTPEMail
                         ' The first failed CAB stops the loop. CABs attached earlier stay on
                         ' the message, but Send returns before anything is sent.
                         Case Else
-                            Return r_Result
+                            Return l_Result
                     End Select
                 Next
                 Return ClassResult.RESULT_SUCESSFUL
@@ -173,12 +173,12 @@ Public Class SMTPEMail
         Try
 
             '// Create a new message.
-            Dim r_ObjNewMail As New System.Web.Mail.MailMessage
+            Dim l_ObjNewMail As New System.Web.Mail.MailMessage
             '// Set the message format
-            r_ObjNewMail.BodyFormat = MailFormat
+            l_ObjNewMail.BodyFormat = MailFormat
             '//Set Smtp Server to use for sending ASCII email messages
             System.Web.Mail.SmtpMail.SmtpServer = v_strSMTPServer
-            Return r_ObjNewMail
+            Return l_ObjNewMail
 
         Catch e As Exception
 
@@ -194,7 +194,7 @@ Public Class SMTPEMail
             If CABARCExists Then
                 Dim l_lngPID As Integer, l_strShellCommand As String
 
-                l_strShellCommand = GetCARBARCCommandLine(v_strCABFullPath, v_strFileToCompressFullPath)
+                l_strShellCommand = GetCABARCCommandLine(v_strCABFullPath, v_strFileToCompressFullPath)
 
                 If (l_strShellCommand = "") Then
                     ' The stored text is the enum name, not a path or an exception.
@@ -260,16 +260,16 @@ Public Class SMTPEMail
         End Try
     End Function
 
-    Public Function GetCARBARCCommandLine(ByVal v_strCABFullPath As String, ByVal v_strFileToCompressFullPath As String) As String
+    Public Function GetCABARCCommandLine(ByVal v_strCABFullPath As String, ByVal v_strFileToCompressFullPath As String) As String
         Try
-            Dim r_strCommand As String
+            Dim l_strCommand As String
 
             ' Both paths are quoted so spaces survive. The "n" command asks CABARC to build a
             ' new cabinet holding the one file.
-            r_strCommand = """" & CABARCPath & """ n"
-            r_strCommand = r_strCommand + " """ + v_strCABFullPath + """ """ + v_strFileToCompressFullPath + """"
+            l_strCommand = """" & CABARCPath & """ n"
+            l_strCommand = l_strCommand + " """ + v_strCABFullPath + """ """ + v_strFileToCompressFullPath + """"
 
-            Return r_strCommand
+            Return l_strCommand
         Catch e As Exception
 
             errormessage = e.ToString
