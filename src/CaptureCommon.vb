@@ -321,33 +321,32 @@ Public Class CaptureCommon
             Dim m_cmdDBCommand As New System.Data.OleDb.OleDbCommand(m_strsql, m_conConnection)
             m_cmdDBCommand.CommandType = CommandType.Text
             m_cmdDBCommand.Parameters.AddWithValue("?", r_objDataReader("serialnumber").ToString)
-            Dim m_objDataReccord As System.Data.OleDb.OleDbDataReader = m_cmdDBCommand.ExecuteReader()
+            Dim m_objDataRecord As System.Data.OleDb.OleDbDataReader = m_cmdDBCommand.ExecuteReader()
 
             Dim m_objCommon As Common
 
             Dim m_blnCreateCABFile As Boolean
             Dim m_strImageLocation, m_memo1 As String
-            ' Despite its name, this holds the error location setting. It fills the same
-            ' constructor slot that New fills with the Errors folder.
-            Dim m_strAppType As String = ConfigurationSettings.AppSettings("Capture.EmailErrorLocation")
-            Dim m_strAppCAB As String = ConfigurationSettings.AppSettings("Capture.CABARCDirectory")
+            ' It fills the same constructor slot that New fills with the Errors folder.
+            Dim m_strEmailErrorLocation As String = ConfigurationSettings.AppSettings("Capture.EmailErrorLocation")
+            Dim m_strCABARCDirectory As String = ConfigurationSettings.AppSettings("Capture.CABARCDirectory")
             ' Declared as Object, so GetCABFileFullPath and CreateCABFile are bound late, at run
             ' time.
-            Dim m_objSmtp As Object = New SMTPEMail(m_strAppType, "Capture", m_strAppCAB)
+            Dim m_objSmtp As Object = New SMTPEMail(m_strEmailErrorLocation, "Capture", m_strCABARCDirectory)
 
 
             Dim m_lngResult As Long
             Dim m_strCheckFileName As String
             Dim m_check_name As String
             Dim m_strarchivepath As String
-            While m_objDataReccord.Read
+            While m_objDataRecord.Read
 
 
                 'Get file name of document
-                m_strImageLocation = ConfigurationSettings.AppSettings("Capture.FileLocation") & m_objDataReccord("imagereference")
+                m_strImageLocation = ConfigurationSettings.AppSettings("Capture.FileLocation") & m_objDataRecord("imagereference")
 
                 ' The mem01 column supplies the attachment description.
-                m_memo1 = m_objDataReccord("mem01").ToString
+                m_memo1 = m_objDataRecord("mem01").ToString
 
                 m_strCheckFileName = System.IO.Path.GetFileName(m_strImageLocation)
                 ' This checked name, not the raw image path, becomes the FileName leaf of the
@@ -357,9 +356,9 @@ Public Class CaptureCommon
 
                 If m_strImageLocation <> "" Then
                     m_lngResult = m_objSmtp.CreateCABFile(m_strarchivepath, m_strImageLocation)
-                    ' Only a result of 1 counts as success. Any other value stops the whole method
-                    ' with False, and rows already updated in earlier passes stay committed.
-                    If m_lngResult <> 1 Then
+                    ' Any result but success stops the whole method with False, and rows already
+                    ' updated in earlier passes stay committed.
+                    If m_lngResult <> ClassResult.RESULT_SUCESSFUL Then
                         MsgBox("Error creating CAB file")
                         m_blnCreateCABFile = False
                         Return False
@@ -389,7 +388,7 @@ Public Class CaptureCommon
                     m_cmdDBCommand1.CommandType = CommandType.Text
                     m_cmdDBCommand1.Parameters.AddWithValue("?", m_strarchivepath)
                     m_cmdDBCommand1.Parameters.AddWithValue("?", m_strImageLocation)
-                    m_cmdDBCommand1.Parameters.AddWithValue("?", m_objDataReccord("recordid"))
+                    m_cmdDBCommand1.Parameters.AddWithValue("?", m_objDataRecord("recordid"))
 
                     Dim m_intResult As Integer
                     m_intResult = m_cmdDBCommand1.ExecuteNonQuery()
@@ -415,7 +414,7 @@ Public Class CaptureCommon
 
             End While
 
-            m_objDataReccord.Close()
+            m_objDataRecord.Close()
 
             'Change the file name to the xml file in the metadata collection
             Dim m_objElement As System.Xml.XmlNode
@@ -526,10 +525,6 @@ Public Class CaptureCommon
 
     Public Function addfileAttachmentLeavesPP(ByVal v_objXMLdocument As System.Xml.XmlDocument, ByVal v_strCheckFileName As String, ByVal v_filedescription As String, ByVal v_CABFileName As String, ByVal v_Applicationtype As String)
         Try
-            Dim ua As System.Xml.XmlNode
-            Dim ub As System.Xml.XmlNode
-            Dim uc As System.Xml.XmlNodeList
-
             Dim m_fileattachments As System.Xml.XmlNode = v_objXMLdocument.GetElementsByTagName("FileAttachments").Item(0)
             Dim m_NewNode As System.Xml.XmlNode
             Dim m_FileAttachment As System.Xml.XmlNode
@@ -560,10 +555,6 @@ Public Class CaptureCommon
     ''' </summary>
     Public Function addfileAttachmentLeaves(ByVal v_objXMLdocument As System.Xml.XmlDocument, ByVal v_strCheckFileName As String, ByVal v_filedescription As String, ByVal v_CABFileName As String, ByVal v_Applicationtype As String, ByVal v_DrawingNumber As String, ByVal v_SheetNumber As String, ByVal v_RevisionNumber As String)
         Try
-            Dim ua As System.Xml.XmlNode
-            Dim ub As System.Xml.XmlNode
-            Dim uc As System.Xml.XmlNodeList
-
             Dim m_fileattachments As System.Xml.XmlNode = v_objXMLdocument.GetElementsByTagName("FileAttachments").Item(0)
             Dim m_NewNode As System.Xml.XmlNode
             Dim m_FileAttachment As System.Xml.XmlNode
@@ -628,16 +619,16 @@ Public Class CaptureCommon
             addDetailsdirect(XMLDoc, r_nameofform, "ContactsFrom", "DSPlanningPortalProposal1_1")
             addDetailsdirect(XMLDoc, r_nameofform, "Description", "DSPlanningPortalProposal1_1")
 
-            Dim v_strWrapperFields As OleDb.OleDbDataReader
+            Dim m_objWrapperFields As OleDb.OleDbDataReader
             ' r_appformid is converted to Integer here. A non-numeric value throws and is logged
             ' as a wrapper field error.
-            v_strWrapperFields = GetWrapperQuestions(r_appformid)
+            m_objWrapperFields = GetWrapperQuestions(r_appformid)
 
             ' Rows are not screened for empty mappings here, unlike in PopulateGenericItems.
-            While v_strWrapperFields.Read
-                addDetailsPlanning(XMLDoc, v_strWrapperFields("ScanImageFieldName"), r_objDataReader, v_strWrapperFields("XMLelementName"), v_strWrapperFields("XMLParentage"))
+            While m_objWrapperFields.Read
+                addDetailsPlanning(XMLDoc, m_objWrapperFields("ScanImageFieldName"), r_objDataReader, m_objWrapperFields("XMLelementName"), m_objWrapperFields("XMLParentage"))
             End While
-            v_strWrapperFields.Close()
+            m_objWrapperFields.Close()
         Catch ex As Exception
             ResolutionError.detailedError(ex.Message, "Populating Wrapper Fields", False)
         End Try

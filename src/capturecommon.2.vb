@@ -408,10 +408,10 @@ Public Class CaptureCommon
                 If strCheckFileName <> "" Then
 
                     lngCABResult = emailof.CreateCABFile(CABFileName, strCheckFileName)
-                    ' CreateCABFile reports success as 1. Any other value returns False at once.
+                    ' Any result of CreateCABFile but success returns False at once.
                     ' CAB files, archive updates and XML attachments from earlier rows stay in
                     ' place.
-                    If lngCABResult <> 1 Then
+                    If lngCABResult <> ClassResult.RESULT_SUCESSFUL Then
                         MsgBox("Error creating CAB file")
                         CreateCAB = False
                         Return False
