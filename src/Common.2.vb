@@ -325,10 +325,10 @@ Public Class Common
                 Dim v_bool As Boolean
                 Dim v_strCABfullPath As String = v_emailobject.GetCABFileFullPath(v_strImageReference)
                 If v_strImageReference <> "" Then
-                    ' CreateCABFile is called late bound through Object, and only a result of 1
+                    ' CreateCABFile is called late bound through Object, and only RESULT_SUCESSFUL
                     ' counts as success. Returning here leaves earlier rows already updated and
                     ' committed, and their attachment nodes already added to the document.
-                    If CLng(v_emailobject.CreateCABFile(v_strCABfullPath, v_strImageReference)) <> 1 Then
+                    If CLng(v_emailobject.CreateCABFile(v_strCABfullPath, v_strImageReference)) <> ClassResult.RESULT_SUCESSFUL Then
                         MsgBox("Error creating CAB file")
                         v_bool = False
                         Return False

@@ -318,8 +318,8 @@ Public Class Common : Inherits SMTPEMail
                 l_strCABFileName = m_objEmail.GetCABFileFullPath(l_strCheckFileName)
                 If l_strCheckFileName <> "" Then
                     l_lngReturnValue = m_objEmail.CreateCABFile(l_strCABFileName, l_strCheckFileName)
-                    ' CreateCABFile reports success with 1; any other value stops the whole run.
-                    If l_lngReturnValue <> 1 Then
+                    ' Any result of CreateCABFile but success stops the whole run.
+                    If l_lngReturnValue <> ClassResult.RESULT_SUCESSFUL Then
                         MsgBox("Error creating CAB file")
                         l_blnCreateCabFile = False
                         PopulateFileAttachmentLeaves = False
@@ -385,18 +385,18 @@ Public Class Common : Inherits SMTPEMail
     ''' </summary>
     Public Function addapplicationformLeaves(ByVal v_objXMLdocument As System.Xml.XmlDocument, ByVal v_strCheckFileName As String, ByVal v_filedescription As String, ByVal v_apptype As String, ByVal v_CabFileName As String)
         Try
-            Dim m_objXMLNode, m_objClonedNode As XmlNode
+            Dim m_objXMLNode, m_objFirstChild As XmlNode
 
             m_objXMLNode = v_objXMLdocument.GetElementsByTagName(v_apptype).Item(0)
-            m_objClonedNode = m_objXMLNode.FirstChild
+            m_objFirstChild = m_objXMLNode.FirstChild
 
-            addnodevalue("FileName", m_objClonedNode, Path.GetFileName(v_strCheckFileName))
-            addnodevalue("Description", m_objClonedNode, v_filedescription)
-            addnodevalue("CABFilename", m_objClonedNode, Path.GetFileName(v_CabFileName))
-            addnodevalue("DrawingNumber", m_objClonedNode, "1")
-            addnodevalue("RevisionNumber", m_objClonedNode, "a")
-            addnodevalue("SheetNumber", m_objClonedNode, "1")
-            addnodevalue("AssociatedApplication", m_objClonedNode, v_apptype)
+            addnodevalue("FileName", m_objFirstChild, Path.GetFileName(v_strCheckFileName))
+            addnodevalue("Description", m_objFirstChild, v_filedescription)
+            addnodevalue("CABFilename", m_objFirstChild, Path.GetFileName(v_CabFileName))
+            addnodevalue("DrawingNumber", m_objFirstChild, "1")
+            addnodevalue("RevisionNumber", m_objFirstChild, "a")
+            addnodevalue("SheetNumber", m_objFirstChild, "1")
+            addnodevalue("AssociatedApplication", m_objFirstChild, v_apptype)
         Catch ex As Exception
             Tracer.Trace(ex.Message, True, "Populating Wrapper file attachment leaves", False)
         End Try
@@ -464,14 +464,14 @@ Public Class Common : Inherits SMTPEMail
                                                     ByVal v_Applicationtype As String)
         Try
             ' Add a node
-            Dim m_objXMLNode, m_objClonedNode As XmlNode
+            Dim m_objXMLNode, m_objTemplateNode As XmlNode
             m_objXMLNode = v_objXMLdocument.GetElementsByTagName("FileAttachments").Item(0)
 
             ' Get the first node
-            m_objClonedNode = v_objXMLdocument.GetElementsByTagName("FileAttachment").Item(0)
+            m_objTemplateNode = v_objXMLdocument.GetElementsByTagName("FileAttachment").Item(0)
 
             ' Clone the node
-            Dim m_objClone As XmlNode = m_objClonedNode.CloneNode(True)
+            Dim m_objClone As XmlNode = m_objTemplateNode.CloneNode(True)
             m_objXMLNode.AppendChild(m_objClone)
 
             addnodevaluePP("FileName", m_objClone, Path.GetFileName(v_strCheckFileName))
@@ -500,14 +500,14 @@ Public Class Common : Inherits SMTPEMail
                                                     ByVal v_RevisionNumber As String)
         Try
             ' Add a node
-            Dim m_objXMLNode, m_objClonedNode As XmlNode
+            Dim m_objXMLNode, m_objTemplateNode As XmlNode
             m_objXMLNode = v_objXMLdocument.GetElementsByTagName("FileAttachments").Item(0)
 
             ' Get the first node
-            m_objClonedNode = v_objXMLdocument.GetElementsByTagName("FileAttachment").Item(0)
+            m_objTemplateNode = v_objXMLdocument.GetElementsByTagName("FileAttachment").Item(0)
 
             ' Clone the node
-            Dim m_objClone As XmlNode = m_objClonedNode.CloneNode(True)
+            Dim m_objClone As XmlNode = m_objTemplateNode.CloneNode(True)
             m_objXMLNode.AppendChild(m_objClone)
 
             addnodevalue("FileName", m_objClone, Path.GetFileName(v_strCheckFileName))
