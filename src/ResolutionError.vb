@@ -8,22 +8,22 @@ Public Class ResolutionError
     Public Shared Function detailedError(ByVal Msg As String, ByVal where As String, Optional ByVal r_OverideVerbose As Boolean = False)
 
         'Determine if we are using Verbose
-        Dim success As Boolean
+        Dim verbose As Boolean
         Dim ErrorLogLocation As String
         Dim SystemName As String
-        Dim temp As Object
+        Dim errorLog As Object
 
         Try
             ' A value that CBool cannot convert counts as verbose, so the dialog is shown.
-            success = CBool(ConfigurationSettings.AppSettings("Resolution.Verbose"))
+            verbose = CBool(ConfigurationSettings.AppSettings("Resolution.Verbose"))
         Catch
 
             'If we get an error break into the top level
-            success = True
+            verbose = True
         End Try
 
 
-        If success Or r_OverideVerbose Then
+        If verbose Or r_OverideVerbose Then
             Dim errObj As New DisplayError
             errObj.LblWhereErrorOccured.Text = where
             errObj.LblDetailedErrorMsg.Text = Msg
@@ -45,9 +45,9 @@ Public Class ResolutionError
         End If
 
         'write the error to the error log
-        temp = New RSObject("Error", ErrorLogLocation, SystemName)
-        temp.WriteError(Msg + " " + vbNewLine + where)
-        temp = Nothing
+        errorLog = New RSObject("Error", ErrorLogLocation, SystemName)
+        errorLog.WriteError(Msg + " " + vbNewLine + where)
+        errorLog = Nothing
 
     End Function
 
@@ -55,7 +55,7 @@ Public Class ResolutionError
 
         Dim ErrorLogLocation As String
         Dim SystemName As String
-        Dim temp As Object
+        Dim errorLog As Object
 
         ErrorLogLocation = ConfigurationSettings.AppSettings("ErrorFileLocation")
         If ErrorLogLocation = "" Then
@@ -68,9 +68,9 @@ Public Class ResolutionError
         End If
 
         'write the error to the error log without a message box
-        temp = New RSObject("Error", ErrorLogLocation, SystemName)
-        temp.WriteError(Msg + " " + vbNewLine + where)
-        temp = Nothing
+        errorLog = New RSObject("Error", ErrorLogLocation, SystemName)
+        errorLog.WriteError(Msg + " " + vbNewLine + where)
+        errorLog = Nothing
 
         ' The folder actually used, after the default has been applied.
         Return ErrorLogLocation

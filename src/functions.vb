@@ -331,7 +331,7 @@ Public Class functions
     ''' </summary>
     Private Function ApplicationSubmission(ByRef r_objdatareader As OleDbDataReader, ByRef r_connstring As String, ByRef r_strUID As String) As Boolean
         ' This function takes in the application type and serialnumber and selects the fields that need to be added to the XML
-        Dim strOLEConnection As OleDbConnection
+        Dim objOLEConnection As OleDbConnection
 
         Try
             Dim v_applicationType As String
@@ -355,12 +355,12 @@ Public Class functions
             Dim strSQL As String
 
             'create connection variables
-            strOLEConnection = New OleDbConnection
+            objOLEConnection = New OleDbConnection
             ' Read from the caller's current row, so the caller must already have called Read on
             ' it.
             strSerialNumber = r_objdatareader.Item("serialnumber")
-            strOLEConnection.ConnectionString = r_connstring
-            strOLEConnection.Open()
+            objOLEConnection.ConnectionString = r_connstring
+            objOLEConnection.Open()
 
 
             ' Uses its own connection, so the caller's reader stays positioned on its row.
@@ -439,7 +439,7 @@ Public Class functions
                 "Values(?, ?, ?, ?, ?,-1,?,1,?)"
 
 
-                Dim oCommand As OleDbCommand = New OleDbCommand(strBarCodeSQL, strOLEConnection)
+                Dim oCommand As OleDbCommand = New OleDbCommand(strBarCodeSQL, objOLEConnection)
                 oCommand.CommandType = CommandType.Text
                 ' Bound by position: the seven parameters must follow the column order of the
                 ' VALUES list. Created and ProcessedWhen are Date parameters, free of regional text.
@@ -454,9 +454,9 @@ Public Class functions
                 '' Update Archive table with record we are transferring to the gateway
                 dataReader1 = oCommand.ExecuteReader()
                 dataReader1.Close()
-                Dim cablocation As Long
+                Dim lngCABResult As Long
                 ' Use the common CAB project
-                cablocation = mySMTP.CreateCABFile(strCABDocumentLocation, strCurrentLocation)
+                lngCABResult = mySMTP.CreateCABFile(strCABDocumentLocation, strCurrentLocation)
 
                 ' The wrapper is reloaded from its template for every submission, so no leaves
                 ' carry over from an earlier one.
@@ -470,7 +470,7 @@ Public Class functions
                 strSQL = "select * from archive where [serialnumber] = ? and templateid= ? "
                 ' Master-template rows become application form leaves labelled with the type plus
                 ' " Development", e.g. "Householder Development".
-                objCommand = New OleDbCommand(strSQL, strOLEConnection)
+                objCommand = New OleDbCommand(strSQL, objOLEConnection)
                 objCommand.CommandType = CommandType.Text
                 objCommand.Parameters.AddWithValue("@serialnumber", r_objdatareader.Item("serialnumber").ToString)
                 objCommand.Parameters.AddWithValue("@templateid", Convert.ToString(masterDocTemplateID))
@@ -487,7 +487,7 @@ Public Class functions
                 ' described from its own drawing fields.
                 strSQL = "select * from archive where [serialnumber] = ? and templateid<>?"
 
-                objCommand = New OleDbCommand(strSQL, strOLEConnection)
+                objCommand = New OleDbCommand(strSQL, objOLEConnection)
                 objCommand.CommandType = CommandType.Text
                 objCommand.Parameters.AddWithValue("@serialnumber", r_objdatareader.Item("serialnumber").ToString)
                 objCommand.Parameters.AddWithValue("@templateid", Convert.ToString(masterDocTemplateID))
@@ -518,10 +518,10 @@ Public Class functions
                 ' Added Filepath to each of the elements on the array...
                 Dim m_strcommand As String = "select * from archive where [serialnumber] = ? "
                 ' The list is read on a separate connection.
-                Dim strConnection As OleDbConnection = New OleDbConnection
-                strConnection.ConnectionString = r_connstring
-                strConnection.Open()
-                Dim objCommand2 As OleDbCommand = New OleDbCommand(m_strcommand, strConnection)
+                Dim objConnection2 As OleDbConnection = New OleDbConnection
+                objConnection2.ConnectionString = r_connstring
+                objConnection2.Open()
+                Dim objCommand2 As OleDbCommand = New OleDbCommand(m_strcommand, objConnection2)
                 objCommand2.CommandType = CommandType.Text
                 objCommand2.Parameters.AddWithValue("@serialnumber", r_objdatareader.Item("serialnumber").ToString)
                 Dim objdatareader2 As OleDbDataReader
@@ -533,7 +533,7 @@ Public Class functions
 
                 Loop
                 objdatareader2.Close()
-                strConnection.Close()
+                objConnection2.Close()
 
                 ' The row inserted above already lists the proposal CAB.
                 If Not arrs_CabFiles.Contains(strCABDocumentLocation) Then arrs_CabFiles.Add(strCABDocumentLocation)
@@ -560,7 +560,7 @@ Public Class functions
             Tracer.Trace(ex.Message & ex.StackTrace, True, "Template Match function", False)
             Return False
         Finally
-            If Not strOLEConnection Is Nothing Then strOLEConnection.Close()
+            If Not objOLEConnection Is Nothing Then objOLEConnection.Close()
         End Try
 
     End Function

@@ -449,7 +449,6 @@ Public Class mainform
                         ' date first and serial second. MyCommand1 is reused here, which is why
                         ' its parameters are cleared.
                         SQLText = "update archive set processed = -1, processedwhen = ? where [serialnumber] = ?"
-                        Dim MyCommand2 As OleDbCommand = New OleDbCommand(SQLText)
                         MyCommand1.Connection = m_objConnection
                         MyCommand1.CommandType = CommandType.Text
                         MyCommand1.CommandText = SQLText
@@ -505,7 +504,7 @@ Public Class mainform
     ''' Capture.Storage.Location\generatedoutput\&lt;serial&gt;. It relies on m_objSAPApplication,
     ''' built in the 1.2 branch of BtnProcess_Click, and on m_objConnection.
     ''' </summary>
-    Private Function ProcessBCApplication(ByVal v_strserail As String, ByVal v_struid As String, _
+    Private Function ProcessBCApplication(ByVal v_strserial As String, ByVal v_struid As String, _
                                  ByRef IntNonProcessed As Integer, _
                                  ByRef IntProcessed As Integer) As Boolean
         'Called ProcessBCApplication from BtnProcess_Click
@@ -540,7 +539,7 @@ Public Class mainform
         'SAPDoc stores the filename of the SAP Application Document - this is the xml file format which stores
         'all of the Application information and tells SAP where to find it.
         Dim v_SAPDoc As String
-        'v_FileCreationSuccessful stores the result of creating the page's CAB file, 1 when it was created.
+        'v_FileCreationSuccessful stores the result of creating the page's CAB file, RESULT_SUCESSFUL when it was created.
         Dim v_FileCreationSuccessful As SMTPEMail.ClassResult
         Dim v_location As String
         Dim v_tempfilename As String
@@ -559,7 +558,7 @@ Public Class mainform
 
         Dim MyCommand1 As OleDbCommand = New OleDbCommand(strCommand, m_objConnection)
         MyCommand1.CommandType = CommandType.Text
-        MyCommand1.Parameters.AddWithValue("@serialnumber", v_strserail.ToString())
+        MyCommand1.Parameters.AddWithValue("@serialnumber", v_strserial.ToString())
         ' Closing this reader also closes m_objConnection, which BtnProcess_Click still needs for
         ' the update. The caller reopens it.
         dataReader = MyCommand1.ExecuteReader(CommandBehavior.CloseConnection)
@@ -578,7 +577,7 @@ Public Class mainform
             v_filetoaddtoSAP = SAPApplication.CheckDocumentName(v_FullPathCabFile)
             v_FileCreationSuccessful = v_objEmail.CreateCABFile(v_objEmail.GetCABFileFullPath(v_FullFilePath), v_FullFilePath)
 
-            If Not v_FileCreationSuccessful = 1 Then
+            If Not v_FileCreationSuccessful = SMTPEMail.ClassResult.RESULT_SUCESSFUL Then
                 MsgBox("Error creating CAB file" & v_struid & v_FullFilePath)
                 dataReader.Close()
                 Return False
@@ -603,7 +602,7 @@ Public Class mainform
 
         ' e.g. a Capture.Storage.Location of "D:\out" and serial "456" give
         ' "D:\out\generatedoutput\456\".
-        v_LocationtoStoreCreatedFiles = ConfigurationManager.AppSettings("Capture.Storage.Location") + "\generatedoutput\" + v_strserail + "\"
+        v_LocationtoStoreCreatedFiles = ConfigurationManager.AppSettings("Capture.Storage.Location") + "\generatedoutput\" + v_strserial + "\"
 
         If Not System.IO.Directory.Exists(v_LocationtoStoreCreatedFiles) Then
             System.IO.Directory.CreateDirectory(v_LocationtoStoreCreatedFiles)
